@@ -1,0 +1,32 @@
+Imports System
+Imports System.CodeDom.Compiler
+Imports System.Data.Entity.Migrations
+Imports System.Data.Entity.Migrations.Infrastructure
+Imports System.Resources
+
+Namespace Migrations
+    <GeneratedCode("EntityFramework.Migrations", "6.2.0-61023")>
+    Public NotInheritable Class gvj
+        Implements IMigrationMetadata
+
+        Private ReadOnly Resources As ResourceManager = New ResourceManager(GetType(gvj))
+
+        Private ReadOnly Property IMigrationMetadata_Id() As String Implements IMigrationMetadata.Id
+            Get
+                Return "202002190834288_gvj"
+            End Get
+        End Property
+
+        Private ReadOnly Property IMigrationMetadata_Source() As String Implements IMigrationMetadata.Source
+            Get
+                Return Nothing
+            End Get
+        End Property
+
+        Private ReadOnly Property IMigrationMetadata_Target() As String Implements IMigrationMetadata.Target
+            Get
+                Return Resources.GetString("Target")
+            End Get
+        End Property
+    End Class
+End Namespace

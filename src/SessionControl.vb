@@ -1,0 +1,5 @@
+Imports System.Web
+
+Module SessionControl
+	Property UserName As String
+End Module
