@@ -48,4 +48,31 @@ Public Class RegistreTraitementContext
     Public Overridable Property Utilisateur As DbSet(Of Utilisateur)
     Public Overridable Property Vraisemblance As DbSet(Of Vraisemblance)
 
+    ''' <summary>
+    ''' Each IdX property is the foreign key of its navigation, so setting one fills the other.
+    ''' Cascade is off: a lookup entry still in use cannot be deleted with the rows that use it.
+    ''' </summary>
+    Protected Overrides Sub OnModelCreating(ByVal modelBuilder As DbModelBuilder)
+        MyBase.OnModelCreating(modelBuilder)
+        modelBuilder.Entity(Of Role).HasMany(Function(e) e.Utilisateur).WithRequired(Function(e) e.Role).HasForeignKey(Function(e) e.IdRole).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of [Service]).HasMany(Function(e) e.Utilisateur).WithRequired(Function(e) e.Service).HasForeignKey(Function(e) e.IdService).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of [Service]).HasMany(Function(e) e.Traitement).WithRequired(Function(e) e.Service).HasForeignKey(Function(e) e.IdService).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of PersonneConcernee).HasMany(Function(e) e.Traitement).WithRequired(Function(e) e.PersonneConcernee).HasForeignKey(Function(e) e.IdPersonneConcerne).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of DureeConservationDonnee).HasMany(Function(e) e.Traitement).WithRequired(Function(e) e.DureeConservationDonnee).HasForeignKey(Function(e) e.IdDureeConservationDonnee).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of LegitimationCaracterePersonnel).HasMany(Function(e) e.Traitement).WithRequired(Function(e) e.LegitimationCaracterePersonnel).HasForeignKey(Function(e) e.IdLegitimationPersonnel).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of LegitimationCaractereSensible).HasMany(Function(e) e.Traitement).WithRequired(Function(e) e.LegitimationCaractereSensible).HasForeignKey(Function(e) e.IdLegitimationSensible).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of FinaliteDonnee).HasMany(Function(e) e.Traitement).WithRequired(Function(e) e.FinaliteDonnee).HasForeignKey(Function(e) e.IdFinaliteDonnee).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of AccesIllegitime).HasMany(Function(e) e.Traitement).WithOptional(Function(e) e.AccesIllegitime).HasForeignKey(Function(e) e.IdAccesIll)
+        modelBuilder.Entity(Of DisparitionDonnee).HasMany(Function(e) e.Traitement).WithOptional(Function(e) e.DisparitionDonnee).HasForeignKey(Function(e) e.IdDispDonnee)
+        modelBuilder.Entity(Of ModificationNonDesiree).HasMany(Function(e) e.Traitement).WithOptional(Function(e) e.ModificationNonDesiree).HasForeignKey(Function(e) e.IdModNonDesiree)
+        modelBuilder.Entity(Of Traitement).HasMany(Function(e) e.Fichier).WithRequired(Function(e) e.Traitement).HasForeignKey(Function(e) e.IdTraitement).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of Traitement).HasMany(Function(e) e.MesureTraitement).WithRequired(Function(e) e.Traitement).HasForeignKey(Function(e) e.IdTraitement).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of Gravite).HasMany(Function(e) e.AccesIllegitime).WithRequired(Function(e) e.Gravite).HasForeignKey(Function(e) e.IdGravite).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of Gravite).HasMany(Function(e) e.DisparitionDonnee).WithRequired(Function(e) e.Gravite).HasForeignKey(Function(e) e.IdGravite).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of Gravite).HasMany(Function(e) e.ModificationNonDesiree).WithRequired(Function(e) e.Gravite).HasForeignKey(Function(e) e.IdGravite).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of Vraisemblance).HasMany(Function(e) e.AccesIllegitime).WithRequired(Function(e) e.Vraisemblance).HasForeignKey(Function(e) e.IdVraisemblance).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of Vraisemblance).HasMany(Function(e) e.DisparitionDonnee).WithRequired(Function(e) e.Vraisemblance).HasForeignKey(Function(e) e.IdVraisemblance).WillCascadeOnDelete(False)
+        modelBuilder.Entity(Of Vraisemblance).HasMany(Function(e) e.ModificationNonDesiree).WithRequired(Function(e) e.Vraisemblance).HasForeignKey(Function(e) e.IdVraisemblance).WillCascadeOnDelete(False)
+    End Sub
+
 End Class

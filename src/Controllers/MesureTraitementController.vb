@@ -274,7 +274,7 @@ Public Class MesureTraitementController
         Try
 
             Dim doc As Fichier = context.Fichier.FirstOrDefault(Function(x) x.Id = id)
-            File.Delete(Server.MapPath(doc.Path))
+            IO.File.Delete(Server.MapPath(doc.Path))
             context.Fichier.Remove(doc)
             context.SaveChanges()
 
@@ -303,7 +303,7 @@ Public Class MesureTraitementController
         Dim loopPath As String = path
         Dim [loop] As Integer = 1
 
-        While File.Exists(Server.MapPath(loopPath))
+        While IO.File.Exists(Server.MapPath(loopPath))
             loopPath = path.Substring(0, path.LastIndexOf("/"c)) & "/" & fileName.Trim() & " (" & [loop] & ")" & extension
             [loop] += 1
         End While

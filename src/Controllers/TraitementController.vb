@@ -561,7 +561,7 @@ Public Class TraitementController
         Dim AlternateFileName As String = path
         Dim Counter As Integer = 1
 
-        While (File.Exists(Server.MapPath(AlternateFileName)))
+        While (IO.File.Exists(Server.MapPath(AlternateFileName)))
             AlternateFileName = path.Substring(0, path.LastIndexOf("/"c)) & "/" & FileNameWithoutExtension.Trim() + " (" & Counter & ")" & Extension
             Counter = Counter + 1
         End While

@@ -1,0 +1,5 @@
+Public Module FilterConfig
+    Public Sub RegisterGlobalFilters(ByVal filters As GlobalFilterCollection)
+        filters.Add(New HandleErrorAttribute())
+    End Sub
+End Module

@@ -1,0 +1,1 @@
+<%@ Application Codebehind="Global.asax.vb" Inherits="RGPD_MVC.MvcApplication" Language="VB" %>
