@@ -36,9 +36,9 @@ Public Class Notification
 
             End Try
 
-            If myADPath = "LDAP://corp.example" Then
-                Dim SmtpServer As New SmtpClient("smtp.office365.com")
-                Dim adrootentry As New System.DirectoryServices.DirectoryEntry("LDAP://corp.example")
+            If myADPath = My.Settings.AnnuaireCorp Then
+                Dim SmtpServer As New SmtpClient(My.Settings.SmtpCorp)
+                Dim adrootentry As New System.DirectoryServices.DirectoryEntry(My.Settings.AnnuaireCorp)
                 Dim myLDAPQuery As String = "(sAMAccountName=" & EscapeLdapFilter(FromAgent) & ")"
                 Dim directorysearcher As New System.DirectoryServices.DirectorySearcher(adrootentry, myLDAPQuery)
                 directorysearcher.PropertiesToLoad.Add("mail")
@@ -48,7 +48,7 @@ Public Class Notification
                 Dim mailFrom As New System.Net.Mail.MailAddress(Cryptage.DecryptData(My.Settings.usrmail))
 
 
-                Dim adrootentry1 As New System.DirectoryServices.DirectoryEntry("LDAP://corp.example")
+                Dim adrootentry1 As New System.DirectoryServices.DirectoryEntry(My.Settings.AnnuaireCorp)
                 Dim myLDAPQuery1 As String = "(sAMAccountName=" & EscapeLdapFilter(ToAgent) & ")"
                 Dim directorysearcher1 As New System.DirectoryServices.DirectorySearcher(adrootentry1, myLDAPQuery1)
                 directorysearcher1.PropertiesToLoad.Add("mail")
@@ -70,8 +70,8 @@ Public Class Notification
                 'Sends Email Template
                 SmtpServer.Send(Mail)
             Else
-                Dim SmtpServer As New SmtpClient("203.0.113.10")
-                Dim adrootentry As New System.DirectoryServices.DirectoryEntry("LDAP://203.0.113.20", "administrateur", "<AD_PASSWORD>")
+                Dim SmtpServer As New SmtpClient(My.Settings.SmtpServeur)
+                Dim adrootentry As New System.DirectoryServices.DirectoryEntry(My.Settings.AnnuaireServeur, "administrateur", "<AD_PASSWORD>")
                 Dim myLDAPQuery As String = "(sAMAccountName=" & EscapeLdapFilter(FromAgent) & ")"
                 Dim directorysearcher As New System.DirectoryServices.DirectorySearcher(adrootentry, myLDAPQuery)
                 directorysearcher.PropertiesToLoad.Add("mail")
@@ -81,7 +81,7 @@ Public Class Notification
                 Dim mailFrom As New System.Net.Mail.MailAddress(result.Properties("mail")(0).ToString())
 
 
-                Dim adrootentry1 As New System.DirectoryServices.DirectoryEntry("LDAP://203.0.113.20", "administrateur", "<AD_PASSWORD>")
+                Dim adrootentry1 As New System.DirectoryServices.DirectoryEntry(My.Settings.AnnuaireServeur, "administrateur", "<AD_PASSWORD>")
                 Dim myLDAPQuery1 As String = "(sAMAccountName=" & EscapeLdapFilter(ToAgent) & ")"
                 Dim directorysearcher1 As New System.DirectoryServices.DirectorySearcher(adrootentry1, myLDAPQuery1)
                 directorysearcher1.PropertiesToLoad.Add("mail")

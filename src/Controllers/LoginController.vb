@@ -80,7 +80,7 @@ Public Class LoginController
         Dim search As DirectorySearcher = Nothing
         Dim result As SearchResult = Nothing
         Try
-            root = New DirectoryEntry("LDAP://annuaire.example", username, password)
+            root = New DirectoryEntry(My.Settings.AnnuaireConnexion, username, password)
 
             search = New DirectorySearcher(root, "(SAMAccountName=" & username.Replace("\", "\5c").Replace("*", "\2a").Replace("(", "\28").Replace(")", "\29").Replace(Chr(0), "\00") & ")")
             search.PropertiesToLoad.Add("memberOf")

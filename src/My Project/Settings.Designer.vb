@@ -47,6 +47,46 @@ Namespace My
                 Return CType(Me("mdpmail"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("LDAP://annuaire.example")>
+        Public ReadOnly Property AnnuaireConnexion() As String
+            Get
+                Return CType(Me("AnnuaireConnexion"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("LDAP://corp.example")>
+        Public ReadOnly Property AnnuaireCorp() As String
+            Get
+                Return CType(Me("AnnuaireCorp"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("smtp.office365.com")>
+        Public ReadOnly Property SmtpCorp() As String
+            Get
+                Return CType(Me("SmtpCorp"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("203.0.113.10")>
+        Public ReadOnly Property SmtpServeur() As String
+            Get
+                Return CType(Me("SmtpServeur"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("LDAP://203.0.113.20")>
+        Public ReadOnly Property AnnuaireServeur() As String
+            Get
+                Return CType(Me("AnnuaireServeur"), String)
+            End Get
+        End Property
     End Class
 
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),
