@@ -173,6 +173,7 @@ Public Class MesureTraitementController
                 If String.IsNullOrEmpty(uploadFile) Then
                     log.Warn(Session("Usr").ToString & "")
                     ViewBag.Alert = "Veuillez définir au minimum une mesure."
+                    ViewBag.Mesure = context.Mesure.OrderByDescending(Function(x) x.Type).ThenBy(Function(x) x.Titre).ToList
                     Return View()
                 End If
             End If
@@ -448,7 +449,9 @@ Public Class MesureTraitementController
                     context.SaveChanges()
                 Next
 
-            Else
+            End If
+
+            If oldId IsNot Nothing Then
 
                 imsr = Nothing
 

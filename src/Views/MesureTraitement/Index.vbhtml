@@ -1,0 +1,4 @@
+@Code
+    ViewBag.Title = "Mesures prévues"
+End Code
+<h2>Mesures prévues</h2>
