@@ -211,7 +211,7 @@ Namespace Controllers
                         Return RedirectToAction("Create")
                     Else
                         log.Warn("Ce type de source de risque est déjà définie.")
-                        ViewBag.IsPresent = "Ce type de personne concernée est déjà défini."
+                        ViewBag.IsPresent = "Ce type de source de risque est déjà défini."
                         Return View(src)
                     End If
 

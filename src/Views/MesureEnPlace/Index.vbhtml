@@ -1,0 +1,4 @@
+@Code
+    ViewBag.Title = "Mesures en place"
+End Code
+<h2>@ViewBag.Title</h2>

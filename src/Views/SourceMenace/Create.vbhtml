@@ -1,0 +1,18 @@
+@ModelType SourceMenace
+@Code
+    ViewBag.Title = "Ajouter une source de menace"
+End Code
+<h2>@ViewBag.Title</h2>
+@Html.Partial("_LookupAjout")
+@Using Html.BeginForm("Create", "SourceMenace", FormMethod.Post)
+    @<p>
+        @Html.LabelFor(Function(m) m.Libelle)<br />
+        @Html.TextBoxFor(Function(m) m.Libelle)
+        @Html.ValidationMessageFor(Function(m) m.Libelle)
+    </p>
+    @<p>
+        @Html.LabelFor(Function(m) m.Tooltip)<br />
+        @Html.EditorFor(Function(m) m.Tooltip)
+    </p>
+    @<input type="submit" value="Ajouter" />
+End Using
