@@ -45,8 +45,8 @@ Public Class IncidentController
                 .Id = incid.Id,
             .NomIncident = incid.Nom,
             .DateCrea = incid.DateCreation,
-            .AgentEncodeur = user.DisplayName,
-            .Service = user.Service.Libelle})
+            .AgentEncodeur = ctxRegistreTraitement.Utilisateur.Find(incid.IdAgent).DisplayName,
+            .Service = ctxRegistreTraitement.Service.Find(incid.IdService).Libelle})
 
 		Next
 
@@ -69,7 +69,7 @@ Public Class IncidentController
 		If Not fullPath.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase) Then
 			Return HttpNotFound()
 		End If
-		Dim fileName = param.Substring(param.LastIndexOf("\") + 1)
+		Dim fileName = param.Substring(param.LastIndexOf("/") + 1)
 		Return File(fullPath, System.Net.Mime.MediaTypeNames.Application.Octet, fileName)
 	End Function
 
@@ -228,7 +228,7 @@ Public Class IncidentController
                     fichier = New FichierIncident() With {.Nom = pdfName, .Path = "~/FichierIncident/" & pdfName}
 					ctxIncident.FichierIncident.Add(fichier)
 				End If
-				incident.TypeIncident_Incident.Clear()
+				ctxIncident.TypeIncident_Incident.RemoveRange(incident.TypeIncident_Incident.ToList())
 				ctxIncident.SaveChanges()
 
 				If Not fichier Is Nothing Then

@@ -1,0 +1,14 @@
+@ModelType CauseIncident
+@Code
+    ViewBag.Title = "Ajouter une cause d'incident"
+End Code
+<h2>Ajouter une cause d'incident</h2>
+@Using Html.BeginForm("Create", "CauseIncident", FormMethod.Post)
+    @Html.ValidationSummary(True)
+    @<p>
+        @Html.LabelFor(Function(m) m.Libelle)<br />
+        @Html.TextBoxFor(Function(m) m.Libelle, New With {.size = 80})
+        @Html.ValidationMessageFor(Function(m) m.Libelle)
+    </p>
+    @<input type="submit" value="Ajouter" />
+End Using

@@ -1,0 +1,4 @@
+@Code
+    ViewBag.Title = "Causes d'incident"
+End Code
+<h2>Causes d'incident</h2>
