@@ -50,14 +50,10 @@ Public Class AccesIllegitimeController
         ElseIf Not String.IsNullOrEmpty(Amodif) Then
 
             Select Case CType(Session("Utilisateur"), Utilisateur).Role.Id
-                Case 2 ' Agent encodeur
-                Case 3 ' Cocontractant
+                Case 2 ' Contact
                     trt.ToControlContact = False
-                Case 4 ' Documentaliste
-                Case 5 ' Controleur DPD
-                Case 6 ' DPD
+                Case 3 ' DPD
                     trt.ToControlDPD = False
-                Case 1 ' Administrateur
             End Select
 
             email.sendMail(Session("Utilisateur").LogonName.ToString(), context.Utilisateur.Where(Function(x) x.DisplayName = trt.AgentEncodeur).FirstOrDefault.LogonName.ToString(), trt.Nom.ToString(), "Modification")
@@ -67,16 +63,12 @@ Public Class AccesIllegitimeController
 
         ElseIf Not String.IsNullOrEmpty(Valide) Then
             Select Case CType(Session("Utilisateur"), Utilisateur).Role.Id
-                Case 2 ' Agent encodeur
-                Case 3 ' Cocontractant
+                Case 2 ' Contact
                     trt.ToControlContact = False
                     trt.ToControlDPD = True
-                Case 4 ' Documentaliste
-                Case 5 ' Controleur DPD
-                Case 6 ' DPD
+                Case 3 ' DPD
                     trt.ToControlDPD = False
                     trt.IsValid = True
-                Case 1 ' Administrateur
             End Select
 
             email.sendMail(Session("Utilisateur").LogonName.ToString(), context.Utilisateur.Where(Function(x) x.DisplayName = trt.AgentEncodeur).FirstOrDefault.LogonName.ToString(), trt.Nom.ToString(), "Validation")

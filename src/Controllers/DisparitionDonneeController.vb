@@ -215,7 +215,7 @@ Public Class DisparitionDonneeController
             End If
 
             If Not String.IsNullOrEmpty(DispDonn) Then
-                Return RedirectToAction("Create", "DisparitionDonnee", New With {.id = trt.Id})
+                Return RedirectToAction("Edit", "DisparitionDonnee", New With {.id = trt.Id})
             End If
 
             If Not String.IsNullOrEmpty(Enregistrer) Then

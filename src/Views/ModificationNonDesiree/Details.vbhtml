@@ -1,0 +1,12 @@
+@ModelType ModificationNonDesiree
+@Code
+    ViewBag.Title = "Modification non désirée des données"
+End Code
+<h2>Modification non désirée des données</h2>
+@Using Html.BeginForm("Test", "ModificationNonDesiree", New With {.id = ViewContext.RouteData.Values("id")})
+    @Html.Partial("_Risque", Model)
+    @<p>
+        <input type="submit" name="Precedent" value="Précédent" />
+        <input type="submit" name="Suivant" value="Suivant" />
+    </p>
+End Using
