@@ -16,7 +16,7 @@ Public Class GestionRoleController
 
         ViewBag.Service = ctx.Service.OrderBy(Function(x) x.Libelle).ToList()
 
-        Dim ServCurr As Int64 = ctx.Service.ToList()(0).Id
+        Dim ServCurr As Int64 = CType(ViewBag.Service, List(Of Service))(0).Id
         Dim UsrCurr As List(Of Utilisateur) = ctx.Utilisateur.Where(Function(x) x.IdService = ServCurr).OrderBy(Function(x) x.DisplayName).ToList()
         ViewBag.Utilisateur = UsrCurr
         ViewBag.Role = ctx.Role.ToList()
