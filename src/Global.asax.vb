@@ -14,6 +14,7 @@ Public Class MvcApplication
 
 		log4net.Config.XmlConfigurator.Configure()
 		log4net.GlobalContext.Properties("user") = New HttpContextUserNameProvider()
+		PdfSharp.Fonts.GlobalFontSettings.FontResolver = New FontResolver()
 
 
 	End Sub

@@ -118,29 +118,30 @@ Public Class ExportPDFController
             log.Info(Session("Usr").ToString() + " :Export des traitements entre deux dates. Date de départ :" + dateDebut + " | date de fin :" + dateFin)
 
             If dateFin >= dateDebut Then
+                Dim finJour = CDate(dateFin).AddDays(1)
 
                 document = New PdfDocument
                 document.Info.Title = "Registre des Traitements"
                 If currentUsr.Role.Libelle.ToLower().Equals("dpd") Then
                     If tous = True Then
                         _lstTrt = (From trt In context.Traitement
-                                  Where trt.IsActif AndAlso trt.DateCrea >= dateDebut AndAlso trt.DateCrea <= dateFin
+                                  Where trt.IsActif AndAlso trt.DateCrea >= dateDebut AndAlso trt.DateCrea < finJour
                                   Order By trt.IdService
                                   Select trt).ToList()
                     Else
                         _lstTrt = (From trt In context.Traitement
-                                  Where trt.IsActif AndAlso trt.IsValid AndAlso trt.DateCrea >= dateDebut AndAlso trt.DateCrea <= dateFin
+                                  Where trt.IsActif AndAlso trt.IsValid AndAlso trt.DateCrea >= dateDebut AndAlso trt.DateCrea < finJour
                                   Order By trt.IdService
                                   Select trt).ToList()
                     End If
                 Else
                     If tous = True Then
                         _lstTrt = (From trt In context.Traitement
-                                  Where trt.IsActif AndAlso trt.DateCrea >= dateDebut AndAlso trt.DateCrea <= dateFin AndAlso trt.IdService = currentUsr.IdService
+                                  Where trt.IsActif AndAlso trt.DateCrea >= dateDebut AndAlso trt.DateCrea < finJour AndAlso trt.IdService = currentUsr.IdService
                                   Order By trt.IdService).ToList()
                     Else
                         _lstTrt = (From trt In context.Traitement
-                                  Where trt.IsActif AndAlso trt.IsValid AndAlso trt.DateCrea >= dateDebut AndAlso trt.DateCrea <= dateFin AndAlso trt.IdService = currentUsr.IdService
+                                  Where trt.IsActif AndAlso trt.IsValid AndAlso trt.DateCrea >= dateDebut AndAlso trt.DateCrea < finJour AndAlso trt.IdService = currentUsr.IdService
                                   Order By trt.IdService).ToList()
                     End If
                 End If
