@@ -18,9 +18,7 @@ Public Class AnnuaireTests
     Public Sub ValidationStepsMailTheEncoderContactOrDpo()
         Dim nom = "Mail-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim agent = LogIn("jean.dupont", "agent1-ad", "LDAP"), contact = LogIn("marie.martin", "contact1-ad", "LDAP"), dpo = LogIn("claire.petit", "dpo-ad", "LDAP")
-        Post(agent, "/Traitement/Create", {"Nom", nom, "PersonneConcernee", "1", "DureeConservationDonnee", "1", "LegitimationCaracterePersonnel", "1",
-             "LegitimationCaractereSensible", "1", "FinaliteDonnee", "1", "DonneeAJour", "false"})
-        Dim id = Sql($"SELECT Id FROM rgpd_registre.Traitement WHERE Nom = '{nom}'")
+        Dim id = NewTraitement(agent, nom)
         Dim count = 0
         Dim expect = Sub(client As HttpClient, path As String, button As String, recipient As String, phrase As String)
                          Dim res = Post(client, path & id, {"idGravite", "1", "idVraisemblance", "1", button, "x"})

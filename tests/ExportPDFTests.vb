@@ -4,15 +4,6 @@ Imports System.IO
 ''' <summary>The register's PDF export, read back with pdftotext.</summary>
 Public Class ExportPDFTests
 
-    ''' <summary>Creates a processing activity as the signed-in agent and returns its id.</summary>
-    Private Shared Function NewTraitement(client As HttpClient, nom As String) As String
-        Dim res = Post(client, "/Traitement/Create", {"Nom", nom, "PersonneConcernee", "1", "DureeConservationDonnee", "1", "LegitimationCaracterePersonnel", "1",
-            "LegitimationCaractereSensible", "1", "FinaliteDonnee", "1", "DonneeAJour", "true"})
-        Dim loc = res.Headers.Location?.OriginalString
-        Assert.StartsWith("/MesureTraitement/Create/", loc)
-        Return loc.Substring(loc.LastIndexOf("/"c) + 1)
-    End Function
-
     Private Shared Function Unique(nom As String) As String
         Return nom & " " & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function

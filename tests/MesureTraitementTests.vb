@@ -1,15 +1,6 @@
 ''' <summary>Wizard step 2: the measures planned for a processing activity.</summary>
 Public Class MesureTraitementTests
 
-    ''' <summary>Creates a processing activity as the signed-in agent (step 1) and returns its id.</summary>
-    Private Shared Function NewTraitement(client As HttpClient) As String
-        Dim res = Post(client, "/Traitement/Create", {"Nom", "MT-" & Guid.NewGuid().ToString("N").Substring(0, 8), "PersonneConcernee", "1", "DureeConservationDonnee", "1",
-            "LegitimationCaracterePersonnel", "1", "LegitimationCaractereSensible", "1", "FinaliteDonnee", "1", "DonneeAJour", "false", "MsrPrevue", "Suivant"})
-        Dim loc = res.Headers.Location?.OriginalString
-        Assert.StartsWith("/MesureTraitement/Create/", loc)
-        Return loc.Substring(loc.LastIndexOf("/"c) + 1)
-    End Function
-
     Private Shared Function Rows(id As String) As String
         Return Sql($"SELECT Titre, Explication, Commentaire FROM rgpd_registre.MesureTraitement WHERE IdTraitement = {id} ORDER BY Id")
     End Function

@@ -3,15 +3,6 @@ Imports System.Text.RegularExpressions
 ''' <summary>The three risk steps of a processing activity: AccesIllegitime, ModificationNonDesiree, DisparitionDonnee.</summary>
 Public Class RisqueTests
 
-    ''' <summary>Step 1 as the signed-in agent (Traitement/Create); returns the new activity's id.</summary>
-    Private Shared Function NewTrt(client As HttpClient) As String
-        Dim res = Post(client, "/Traitement/Create", {"Nom", "Ris-" & Guid.NewGuid().ToString("N").Substring(0, 10), "PersonneConcernee", "1", "DureeConservationDonnee", "1",
-                       "LegitimationCaracterePersonnel", "1", "LegitimationCaractereSensible", "1", "FinaliteDonnee", "1", "DonneeAJour", "true", "MsrPrevue", "x"})
-        Dim loc = res.Headers.Location?.OriginalString
-        Assert.StartsWith("/MesureTraitement/Create/", loc)
-        Return loc.Substring(loc.LastIndexOf("/"c) + 1)
-    End Function
-
     ''' <summary>Opens one of our pages, checks it has the button, posts its form with the button and returns where it leads.</summary>
     Private Shared Function Walk(client As HttpClient, page As String, button As String, ParamArray fields As String()) As String
         Dim html = Text(GetPage(client, page))
@@ -31,7 +22,7 @@ Public Class RisqueTests
     <Fact>
     Public Sub RiskIsCreatedThenUpdatedAndLinkedToTheActivity()
         Dim agent = LogIn("jean.dupont", "agent1")
-        Dim id = NewTrt(agent)
+        Dim id = NewTraitement(agent)
         Post(agent, $"/MesureTraitement/Create/{id}", {"titreMsr", "Chiffrement", "descrMesure", "d", "commMsr", "c"})
         Dim msr = Db($"SELECT Id FROM MesureTraitement WHERE IdTraitement={id}")
         For Each r In {("AccesIllegitime", "IdAccesIll", "MesureTraitementAccesIllegitimes"),
@@ -58,7 +49,7 @@ Public Class RisqueTests
     <Fact>
     Public Sub UploadedPdfIsListedOpensAndCanBeDeleted()
         Dim agent = LogIn("jean.dupont", "agent1")
-        Dim id = NewTrt(agent)
+        Dim id = NewTraitement(agent)
         Dim name = "risque-" & id & ".pdf", pdf = MakePdf("risque")
         Dim res = Post(agent, $"/ModificationNonDesiree/Create/{id}", {"idGravite", "1", "idVraisemblance", "1", "uploadFile", "x"}, (name, pdf))
         Assert.Equal($"/ModificationNonDesiree/Edit/{id}", res.Headers.Location?.OriginalString)
@@ -78,7 +69,7 @@ Public Class RisqueTests
     <Fact>
     Public Sub WholeWizardCanBeWalkedWithItsButtons()
         Dim agent = LogIn("jean.dupont", "agent1")
-        Dim id = NewTrt(agent)
+        Dim id = NewTraitement(agent)
         Assert.Equal($"/AccesIllegitime/Create/{id}", Post(agent, $"/MesureTraitement/Create/{id}", {"titreMsr", "Sauvegarde", "descrMesure", "d", "commMsr", "c", "Suivant", "x"}).Headers.Location?.OriginalString)
         Dim risk = {"srcMenace", "1", "idGravite", "2", "idVraisemblance", "2"}
         Assert.Equal($"/ModificationNonDesiree/Create/{id}", Walk(agent, $"/AccesIllegitime/Create/{id}", "Suivant", risk))
@@ -99,7 +90,7 @@ Public Class RisqueTests
     <Fact>
     Public Sub LastStepSubmitsToContactThenDpoOrSendsBack()
         Dim agent = LogIn("jean.dupont", "agent1")
-        Dim id = NewTrt(agent)
+        Dim id = NewTraitement(agent)
         Dim risk = {"idGravite", "1", "idVraisemblance", "1"}
         Assert.Equal("/Traitement/Index", Walk(agent, $"/DisparitionDonnee/Create/{id}", "ValidCtc", risk))
         Assert.Equal("0100", Flags(id))
@@ -112,7 +103,7 @@ Public Class RisqueTests
     <Fact>
     Public Sub DetailsShowTheChoicesLeadThroughTheStepsAndValidateByRole()
         Dim agent = LogIn("jean.dupont", "agent1")
-        Dim id = NewTrt(agent)
+        Dim id = NewTraitement(agent)
         For Each c In {"AccesIllegitime", "ModificationNonDesiree", "DisparitionDonnee"}
             Post(agent, $"/{c}/Create/{id}", {"srcRisque", "2", "idGravite", "3", "idVraisemblance", "4", If(c = "DisparitionDonnee", "ValidCtc", "PrcpFond"), "x"})
             Dim page = Text(GetPage(agent, $"/{c}/Details/{id}"))

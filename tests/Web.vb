@@ -47,6 +47,15 @@ Public Module Web
         Return client.PostAsync(path, form).Result
     End Function
 
+    ''' <summary>Creates a processing activity (step 1, Traitement/Create) as the signed-in user; returns its id.</summary>
+    Public Function NewTraitement(client As HttpClient, Optional nom As String = Nothing) As String
+        Dim res = Post(client, "/Traitement/Create", {"Nom", If(nom, "Trt-" & Guid.NewGuid().ToString("N").Substring(0, 8)), "PersonneConcernee", "1", "DureeConservationDonnee", "1",
+            "LegitimationCaracterePersonnel", "1", "LegitimationCaractereSensible", "1", "FinaliteDonnee", "1", "DonneeAJour", "true", "MsrPrevue", "x"})
+        Dim loc = res.Headers.Location?.OriginalString
+        Assert.StartsWith("/MesureTraitement/Create/", loc)
+        Return loc.Substring(loc.LastIndexOf("/"c) + 1)
+    End Function
+
     ''' <summary>Runs SQL on the test database as root and returns its rows, tab-separated.</summary>
     Public Function Sql(query As String) As String
         Dim psi As New ProcessStartInfo("mariadb", {"--no-defaults", "--socket=" & Environment.GetEnvironmentVariable("RGPD_DB_SOCKET"), "-uroot", "-N", "-B", "--default-character-set=utf8mb4", "-e", query}) With {
