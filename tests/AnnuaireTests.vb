@@ -16,7 +16,7 @@ Public Class AnnuaireTests
 
     <Fact>
     Public Sub ValidationStepsMailTheEncoderContactOrDpo()
-        Dim nom = "Mail-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim nom = Unique("Mail-")
         Dim agent = LogIn("jean.dupont", "agent1-ad", "LDAP"), contact = LogIn("marie.martin", "contact1-ad", "LDAP"), dpo = LogIn("claire.petit", "dpo-ad", "LDAP")
         Dim id = NewTraitement(agent, nom)
         Dim count = 0
@@ -40,7 +40,7 @@ Public Class AnnuaireTests
 
     <Fact>
     Public Sub DeclaredIncidentMailsTheDpo()
-        Dim nom = "Incident réseau " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim nom = Unique("Incident réseau ")
         Dim res = Post(LogIn("jean.dupont", "agent1-ad", "LDAP"), "/Incident/Create", {"Nom", nom, "DateConstat", "2024-05-02",
                        "IdLieuIncident", "1", "IdCauseIncident", "1", "IdAgent", "1", "IdService", "1"})
         Assert.Equal("/Traitement/Index", res.Headers.Location?.OriginalString)

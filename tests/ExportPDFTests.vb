@@ -4,10 +4,6 @@ Imports System.IO
 ''' <summary>The register's PDF export, read back with pdftotext.</summary>
 Public Class ExportPDFTests
 
-    Private Shared Function Unique(nom As String) As String
-        Return nom & " " & Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     ''' <summary>Posts the export form with one of its buttons and returns the text of the PDF sent back.</summary>
     Private Shared Function Export(client As HttpClient, button As String, tous As String, Optional service As String = "1", Optional extra As String() = Nothing) As String
         Dim res = Post(client, "/ExportPDF/Export", {"tous", tous, "tous", "false", "ListeService", service, "idService", service, button, "x"}.Concat(If(extra, {})).ToArray())
@@ -26,7 +22,7 @@ Public Class ExportPDFTests
     Public Sub ExportAllGivesEveryServiceToTheDpoAndTheirOwnToOthers()
         Dim jean = LogIn("jean.dupont", "agent1")
         Dim dpo = LogIn("claire.petit", "dpo")
-        Dim a = Unique("Élèves à Noël"), b = Unique("Congés du personnel")
+        Dim a = Unique("Élèves à Noël "), b = Unique("Congés du personnel ")
         Dim idA = NewTraitement(jean, a)
         NewTraitement(LogIn("paul.durand", "agent2"), b)
         Post(dpo, "/Traitement/Test", {"id", idA, "Valide", "Valider"})
@@ -44,7 +40,7 @@ Public Class ExportPDFTests
 
     <Fact>
     Public Sub ExportOfOneServiceHoldsOnlyItsActivities()
-        Dim a = Unique("Paie à l'Informatique"), b = Unique("Recrutement aux Ressources humaines")
+        Dim a = Unique("Paie à l'Informatique "), b = Unique("Recrutement aux Ressources humaines ")
         NewTraitement(LogIn("jean.dupont", "agent1"), a)
         NewTraitement(LogIn("paul.durand", "agent2"), b)
         Dim rh = Export(LogIn("claire.petit", "dpo"), "ExportAllByService", "true", "2")
@@ -55,10 +51,10 @@ Public Class ExportPDFTests
     <Fact>
     Public Sub ExportOfOneActivityAppendsThePagesOfItsPdfFiles()
         Dim jean = LogIn("jean.dupont", "agent1")
-        Dim a = Unique("Fiche élève"), other = Unique("Autre fiche")
+        Dim a = Unique("Fiche élève "), other = Unique("Autre fiche ")
         NewTraitement(jean, other)
         Dim id = NewTraitement(jean, a)
-        Dim piece = Unique("PIECEJOINTE")
+        Dim piece = Unique("PIECEJOINTE ")
         Post(jean, "/Traitement/Edit/" & id, {"id", id, "Nom", a, "IdPersonneConcerne", "1", "IdDureeConservationDonnee", "1", "IdLegitimationPersonnel", "1",
              "IdLegitimationSensible", "1", "IdFinaliteDonnee", "1", "DonneeAJour", "true", "uploadFile", "Envoyer"}, ("piece.pdf", MakePdf(piece)))
         Dim pdf = Export(jean, "ExportOneTrt", "false", extra:={"ListeTrt", id})
@@ -70,7 +66,7 @@ Public Class ExportPDFTests
     <Fact>
     Public Sub ExportBetweenTwoDatesTakesTheActivitiesCreatedThenAndNothingWhenTheDatesAreReversed()
         Dim jean = LogIn("jean.dupont", "agent1")
-        Dim recent = Unique("Créé aujourd'hui"), old = Unique("Créé en 2001")
+        Dim recent = Unique("Créé aujourd'hui "), old = Unique("Créé en 2001 ")
         NewTraitement(jean, recent)
         Dim idOld = NewTraitement(jean, old)
         Sql($"UPDATE rgpd_registre.Traitement SET DateCrea = '2001-06-15 10:00:00' WHERE Id = {idOld}")

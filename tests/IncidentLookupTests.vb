@@ -10,7 +10,7 @@ Public Class IncidentLookupTests
 
     ''' <summary>Adds an entry through the Create page and returns its id.</summary>
     Private Shared Function Add(client As HttpClient, list As String) As String
-        Dim label = list & "-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim label = Unique(list & "-")
         Assert.Equal("/Traitement/Index", Post(client, $"/{list}/Create", {"Libelle", label}).Headers.Location?.OriginalString)
         Return Q($"SELECT Id FROM {list} WHERE Libelle = '{label}'")
     End Function

@@ -8,10 +8,6 @@ Public Class IncidentTests
         Return Sql("USE rgpd_incident; " & query)
     End Function
 
-    Private Shared Function NewName() As String
-        Return "Incident-" & Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     ''' <summary>The incident form's fields as a user fills them in, hidden ones taken from the page.</summary>
     Private Shared Function Form(client As HttpClient, path As String, nom As String, ParamArray extra As String()) As String()
         Dim page = Text(GetPage(client, path))
@@ -35,7 +31,7 @@ Public Class IncidentTests
     <Fact>
     Public Sub CreateStoresTheIncidentItsTypesAndItsPdf()
         Dim client = LogIn("jean.dupont", "agent1")
-        Dim nom = NewName(), other = Q("SELECT MIN(Id) FROM TypeIncident")
+        Dim nom = Unique("Incident-"), other = Q("SELECT MIN(Id) FROM TypeIncident")
         Dim fields = Form(client, "/Incident/Create", nom, "typeIncident", other, "typeIncident", AutreType(), "txtAutre", "clé USB")
         Dim res = Post(client, "/Incident/Create", fields, (nom & ".pdf", MakePdf(nom)))
         Assert.Equal("/Traitement/Index", res.Headers.Location?.OriginalString)
@@ -52,7 +48,7 @@ Public Class IncidentTests
     <Fact>
     Public Sub EditReplacesTheTypesAndKeepsOrReplacesTheFile()
         Dim client = LogIn("jean.dupont", "agent1")
-        Dim nom = NewName(), id = Declarer(client, nom, (nom & ".pdf", MakePdf(nom)))
+        Dim nom = Unique("Incident-"), id = Declarer(client, nom, (nom & ".pdf", MakePdf(nom)))
         Dim fileId = Q($"SELECT IdFichierIncident FROM Incident WHERE Id = {id}")
         Dim path = $"/Incident/Edit/{id}"
         Assert.Contains("Download?param=~%2FFichierIncident%2F" & nom & ".pdf", Text(GetPage(client, path)))
@@ -68,7 +64,7 @@ Public Class IncidentTests
     <Fact>
     Public Sub DetailsShowsTheIncident()
         Dim client = LogIn("jean.dupont", "agent1")
-        Dim nom = NewName(), id = Declarer(client, nom, (nom & ".pdf", MakePdf(nom)))
+        Dim nom = Unique("Incident-"), id = Declarer(client, nom, (nom & ".pdf", MakePdf(nom)))
         Dim page = Text(GetPage(client, $"/Incident/Details/{id}"))
         For Each shown In {nom, "10/01/2026", Q("SELECT Libelle FROM LieuIncident ORDER BY Id LIMIT 1"), Q("SELECT Libelle FROM CauseIncident ORDER BY Id LIMIT 1"),
                            Q($"SELECT Libelle FROM TypeIncident WHERE Id = {AutreType()}") & " : précision " & nom, $">{nom}.pdf</a>"}
@@ -79,7 +75,7 @@ Public Class IncidentTests
     <Fact>
     Public Sub DownloadReturnsThePdfButNothingOutsideItsFolder()
         Dim client = LogIn("jean.dupont", "agent1")
-        Dim nom = NewName()
+        Dim nom = Unique("Incident-")
         Declarer(client, nom, (nom & ".pdf", MakePdf(nom)))
         Dim res = GetPage(client, "/Incident/Download?param=" & Uri.EscapeDataString($"~/FichierIncident/{nom}.pdf"))
         Assert.Equal(MakePdf(nom), res.Content.ReadAsByteArrayAsync().Result)
@@ -92,7 +88,7 @@ Public Class IncidentTests
     <Fact>
     Public Sub IndexListsOwnIncidentsOrAllOrOneServicesForTheDpo()
         Dim jean = LogIn("jean.dupont", "agent1"), paul = LogIn("paul.durand", "agent2"), dpo = LogIn("claire.petit", "dpo")
-        Dim mine = NewName(), his = NewName()
+        Dim mine = Unique("Incident-"), his = Unique("Incident-")
         Declarer(jean, mine)
         Declarer(paul, his)
         ' The body is a JSON string holding the JSON array: parsed twice; rows as "name|agent|service".

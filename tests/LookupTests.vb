@@ -7,10 +7,6 @@ Public Class LookupTests
         "PersonneConcernee", "DureeConservationDonnee", "FinaliteDonnee", "LegitimationCaracterePersonnel",
         "LegitimationCaractereSensible", "SourceMenace", "SourceRisque", "Gravite", "Vraisemblance"}
 
-    Private Shared Function NewTag() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     ''' <summary>Adds an entry through the list's Create page and returns its id.</summary>
     Private Shared Function Add(client As HttpClient, list As String, label As String, Optional tooltip As String = "") As String
         Dim res = Post(client, $"/{list}/Create", {"Libelle", label, "Tooltip", tooltip})
@@ -21,7 +17,7 @@ Public Class LookupTests
     <Fact>
     Public Sub AddAnEntryButNotTheSameLabelTwiceNorAnEmptyOne()
         Dim client = LogIn("jean.dupont", "agent1")
-        Dim tag = NewTag()
+        Dim tag = Unique("")
         For Each list In Lists
             Dim label = $"Ajout {tag} {list}"
             Add(client, list, label, "Une description")
@@ -38,7 +34,7 @@ Public Class LookupTests
     <Fact>
     Public Sub EditRenamesEntriesAndChangesTheirDescriptions()
         Dim client = LogIn("jean.dupont", "agent1")
-        Dim tag = NewTag()
+        Dim tag = Unique("")
         For Each list In Lists
             Dim a = Add(client, list, $"Edit {tag} {list}")
             Dim b = Add(client, list, $"Autre {tag} {list}", "Ancienne")
@@ -54,7 +50,7 @@ Public Class LookupTests
     <Fact>
     Public Sub DeletingAnEntryUnlinksItOrMovesItsProcessingsToAnother()
         Dim client = LogIn("jean.dupont", "agent1")
-        Dim tag = NewTag()
+        Dim tag = Unique("")
         Dim ids = Lists.ToDictionary(Function(l) l, Function(l) Add(client, l, $"Suppr {tag} {l}"))
         ' A processing activity using the entries, and its unauthorised-access risk using the last four.
         Post(client, "/Traitement/Create", {"Nom", $"Trt {tag}", "DonneePers", ids("DonneeCaracterePersonnel"),

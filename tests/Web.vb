@@ -47,9 +47,14 @@ Public Module Web
         Return client.PostAsync(path, form).Result
     End Function
 
+    ''' <summary>A name no other test uses: the prefix and eight hexadecimal digits.</summary>
+    Public Function Unique(prefix As String) As String
+        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
     ''' <summary>Creates a processing activity (step 1, Traitement/Create) as the signed-in user; returns its id.</summary>
     Public Function NewTraitement(client As HttpClient, Optional nom As String = Nothing) As String
-        Dim res = Post(client, "/Traitement/Create", {"Nom", If(nom, "Trt-" & Guid.NewGuid().ToString("N").Substring(0, 8)), "PersonneConcernee", "1", "DureeConservationDonnee", "1",
+        Dim res = Post(client, "/Traitement/Create", {"Nom", If(nom, Unique("Trt-")), "PersonneConcernee", "1", "DureeConservationDonnee", "1",
             "LegitimationCaracterePersonnel", "1", "LegitimationCaractereSensible", "1", "FinaliteDonnee", "1", "DonneeAJour", "true", "MsrPrevue", "x"})
         Dim loc = res.Headers.Location?.OriginalString
         Assert.StartsWith("/MesureTraitement/Create/", loc)
