@@ -42,6 +42,7 @@ Module Annuaire
                             Dim ok = Accounts.TryGetValue(name, acc) AndAlso acc(1) = pwd
                             Console.WriteLine("bind " & name & If(ok, " ok", " refusé"))
                             Send(stream, id, Result(&H61, If(ok, 0, 49)))
+                            If Not ok Then Exit Do
                         Case &H42 ' unbind
                             Exit Do
                         Case &H63 ' search: base, scope, deref, size, time, typesOnly, filter, attributes
@@ -57,6 +58,12 @@ Module Annuaire
                             Console.WriteLine("search sAMAccountName=" & name & If(found, " : trouvé", " : aucun"))
                             If found Then Send(stream, id, Entry(acc, wanted))
                             Send(stream, id, Result(&H65, 0))
+                            ' The callers are done once their search has come back (a refused one once its bind
+                            ' has), so the connection is closed: Mono's client, when it closes a connection itself
+                            ' (from its finalizer, as the callers never dispose it), races its own reader thread
+                            ' and can kill the application; closed here, the reader thread ends it in peace.
+                            Thread.Sleep(100)
+                            Exit Do
                         Case Else
                             Console.WriteLine("requête ignorée " & Hex(op.Tag))
                     End Select
