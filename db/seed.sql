@@ -10,7 +10,8 @@ INSERT INTO Utilisateur (Id, DisplayName, LogonName, LocalPwd, IdService, IdRole
  (2, 'Marie Martin', 'marie.martin', 'contact1', 1, 2),
  (3, 'Paul Durand', 'paul.durand', 'agent2', 2, 1),
  (4, 'Sophie Bernard', 'sophie.bernard', 'contact2', 2, 2),
- (5, 'Claire Petit', 'claire.petit', 'dpo', 3, 3);
+ (5, 'Claire Petit', 'claire.petit', 'dpo', 3, 3),
+ (6, 'Luc Moreau', 'luc.moreau', 'contact3', 3, 2);
 
 INSERT INTO DonneeCaracterePersonnel (Libelle, Tooltip) VALUES
  ('Nom et prénom', 'Identité de la personne'), ('Adresse postale', NULL), ('Adresse e-mail', NULL), ('Numéro de téléphone', NULL);
