@@ -1,3 +1,4 @@
+Imports System.Text
 Imports System.Text.RegularExpressions
 
 ''' <summary>The three risk steps of a processing activity: AccesIllegitime, ModificationNonDesiree, DisparitionDonnee.</summary>
@@ -61,7 +62,20 @@ Public Class RisqueTests
         Assert.Contains($"/ModificationNonDesiree/DeleteDoc/{file(0)}?idTrt={id}", page)
         Dim opened = GetPage(agent, "/AccesIllegitime/OpenPDF?file=" & Uri.EscapeDataString(file(1)))
         Assert.Equal(pdf, GetPage(agent, opened.Headers.Location.OriginalString).Content.ReadAsByteArrayAsync().Result)
+        Assert.Equal(HttpStatusCode.NotFound, GetPage(agent, "/ModificationNonDesiree/OpenPDF?file=" & Uri.EscapeDataString("https://example.com/x.pdf")).StatusCode)
         Assert.Contains($">{name}</a>", Text(GetPage(agent, $"/DisparitionDonnee/Create/{id}")))
+        ' A server page is stored by no step; another service's agent deletes nothing, whichever step's link he follows.
+        For Each c In {"MesureTraitement", "AccesIllegitime", "ModificationNonDesiree", "DisparitionDonnee"}
+            For Each a In {"Create", "Edit"}
+                Post(agent, $"/{c}/{a}/{id}", {"idGravite", "1", "idVraisemblance", "1", "uploadFile", "x"}, ("page-" & id & ".aspx", Encoding.ASCII.GetBytes("<% Response.Write(42) %>")))
+            Next
+        Next
+        Dim paul = LogIn("paul.durand", "agent2")
+        For Each c In {"Traitement", "MesureTraitement", "AccesIllegitime", "ModificationNonDesiree", "DisparitionDonnee"}
+            GetPage(paul, $"/{c}/DeleteDoc/{file(0)}?idTrt={id}")
+        Next
+        Assert.Equal(name, Db($"SELECT GROUP_CONCAT(Nom) FROM Fichier WHERE IdTraitement={id}"))
+        Assert.Empty(IO.Directory.GetFiles(IO.Path.Combine(Environment.GetEnvironmentVariable("RGPD_APP"), "Fichier", "Informatique"), "page-" & id & "*"))
         GetPage(agent, $"/ModificationNonDesiree/DeleteDoc/{file(0)}?idTrt={id}")
         Assert.Equal("0", Db($"SELECT COUNT(*) FROM Fichier WHERE IdTraitement={id}"))
     End Sub

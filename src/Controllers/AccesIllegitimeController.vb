@@ -141,7 +141,7 @@ Public Class AccesIllegitimeController
 
             context.SaveChanges()
             If Not String.IsNullOrEmpty(uploadFile) Then
-                If file Is Nothing = False Then
+                If file Is Nothing = False AndAlso Fichier.EstAutorise(file.FileName) Then
                     Dim stringPath As String = ""
                     Dim filename As String = Path.GetFileName(file.FileName)
                     Dim pathFichier = Path.Combine(Server.MapPath("~/Fichier"), filename)
@@ -223,7 +223,8 @@ Public Class AccesIllegitimeController
     Function DeleteDoc(id As Long, idTrt As Long) As ActionResult
         Try
             log.Info(Session("Usr").ToString & " :Suppression du fichier :" & id & " | Pour le traitement :" & idTrt)
-            Dim doc = context.Fichier.Where(Function(x) x.Id = id).FirstOrDefault
+            Dim util As Utilisateur = Session("Utilisateur")
+            Dim doc = context.Fichier.Where(Function(x) x.Id = id AndAlso (x.Traitement.IdService = util.IdService OrElse util.IdRole = 3)).FirstOrDefault
             System.IO.File.Delete(Server.MapPath(doc.Path))
             context.Fichier.Remove(doc)
             context.SaveChanges()
@@ -311,7 +312,7 @@ Public Class AccesIllegitimeController
 
                 context.SaveChanges()
                 If Not String.IsNullOrEmpty(uploadFile) Then
-                    If file Is Nothing = False Then
+                    If file Is Nothing = False AndAlso Fichier.EstAutorise(file.FileName) Then
                         Dim stringPath As String = ""
                         Dim filename As String = Path.GetFileName(file.FileName)
                         Dim pathFichier = Path.Combine(Server.MapPath("~/Fichier"), filename)

@@ -179,7 +179,7 @@ Public Class DisparitionDonneeController
             context.SaveChanges()
 
             If Not String.IsNullOrEmpty(uploadFile) Then
-                If (file IsNot Nothing) Then
+                If (file IsNot Nothing) AndAlso Fichier.EstAutorise(file.FileName) Then
                     'get the file name of the posted image
                     Dim filename As String = System.IO.Path.GetFileName(file.FileName)
                     'get the complete folder path and store the file inside it.
@@ -352,7 +352,7 @@ Public Class DisparitionDonneeController
 
 
                 If Not String.IsNullOrEmpty(uploadFile) Then
-                    If (file IsNot Nothing) Then
+                    If (file IsNot Nothing) AndAlso Fichier.EstAutorise(file.FileName) Then
                         'get the file name of the posted image
                         Dim filename As String = System.IO.Path.GetFileName(file.FileName)
                         'get the complete folder path and store the file inside it.
@@ -440,7 +440,8 @@ Public Class DisparitionDonneeController
     Function DeleteDoc(ByVal id As Long, ByVal idTrt As Long) As ActionResult
         Try
             log.Info(Session("Usr").ToString() + " :Suppression du fichier :" & id & " | Pour le traitement :" & idTrt)
-            Dim fichier As Fichier = context.Fichier.FirstOrDefault(Function(x) x.Id = id)
+            Dim util As Utilisateur = Session("Utilisateur")
+            Dim fichier As Fichier = context.Fichier.FirstOrDefault(Function(x) x.Id = id AndAlso (x.Traitement.IdService = util.IdService OrElse util.IdRole = 3))
             System.IO.File.Delete(Server.MapPath(fichier.Path))
             context.Fichier.Remove(fichier)
             context.SaveChanges()

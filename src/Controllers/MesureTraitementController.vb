@@ -195,7 +195,7 @@ Public Class MesureTraitementController
                 Dim filePath As String
                 Dim fileName As String
 
-                If (file IsNot Nothing) Then
+                If (file IsNot Nothing) AndAlso Fichier.EstAutorise(file.FileName) Then
 
                     fileName = Path.GetFileName(file.FileName)
                     filePath = Path.Combine(Server.MapPath("~/Fichier"), fileName)
@@ -274,7 +274,8 @@ Public Class MesureTraitementController
 
         Try
 
-            Dim doc As Fichier = context.Fichier.FirstOrDefault(Function(x) x.Id = id)
+            Dim util As Utilisateur = Session("Utilisateur")
+            Dim doc As Fichier = context.Fichier.FirstOrDefault(Function(x) x.Id = id AndAlso (x.Traitement.IdService = util.IdService OrElse util.IdRole = 3))
             IO.File.Delete(Server.MapPath(doc.Path))
             context.Fichier.Remove(doc)
             context.SaveChanges()
@@ -475,7 +476,7 @@ Public Class MesureTraitementController
                 Dim filePath As String
                 Dim fileName As String
 
-                If (file IsNot Nothing) Then
+                If (file IsNot Nothing) AndAlso Fichier.EstAutorise(file.FileName) Then
 
                     fileName = Path.GetFileName(file.FileName)
                     filePath = Path.Combine(Server.MapPath("~/Fichier"), fileName)

@@ -158,7 +158,7 @@ Namespace Controllers
 
                 'Si on clique upload
                 If Not String.IsNullOrEmpty(uploadFile) Then
-                    If file IsNot Nothing Then
+                    If file IsNot Nothing AndAlso Fichier.EstAutorise(file.FileName) Then
                         Dim filename As String = Path.GetFileName(file.FileName)
                         Dim fullPath As String = Path.Combine(Server.MapPath("~/Fichier"), filename)
                         If (Not System.IO.Directory.Exists(Server.MapPath("~/Fichier/" & trt.Service.Libelle))) Then
@@ -311,7 +311,7 @@ Namespace Controllers
 
                     'Si on clique upload
                     If Not String.IsNullOrEmpty(uploadFile) Then
-                        If file IsNot Nothing Then
+                        If file IsNot Nothing AndAlso Fichier.EstAutorise(file.FileName) Then
                             Dim filename As String = Path.GetFileName(file.FileName)
                             Dim fullPath As String = Path.Combine(Server.MapPath("~/Fichier"), filename)
                             If (Not System.IO.Directory.Exists(Server.MapPath("~/Fichier/" & trt.Service.Libelle))) Then
@@ -396,7 +396,8 @@ Namespace Controllers
         ' Supprimer un document
         Function DeleteDoc(id As Long, idTrt As Long) As ActionResult
             Try
-                Dim file As Fichier = context.Fichier.FirstOrDefault(Function(x) x.Id = id)
+                Dim util As Utilisateur = Session("Utilisateur")
+                Dim file As Fichier = context.Fichier.FirstOrDefault(Function(x) x.Id = id AndAlso (x.Traitement.IdService = util.IdService OrElse util.IdRole = 3))
 
                 IO.File.Delete(Server.MapPath(file.Path))
                 context.Fichier.Remove(file)
@@ -407,6 +408,9 @@ Namespace Controllers
         End Function
 
         Function OpenPDF(ByVal file As String) As ActionResult
+            If String.IsNullOrEmpty(file) OrElse Not Url.IsLocalUrl(file) Then
+                Return HttpNotFound()
+            End If
             Return Redirect(file)
         End Function
 

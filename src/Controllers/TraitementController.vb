@@ -393,7 +393,8 @@ Public Class TraitementController
 
     Function DeleteDoc(ByVal id As Long, ByVal idTrt As Long) As ActionResult
         Try
-            Dim fich As Fichier = context.Fichier.Where(Function(x) x.Id = id).FirstOrDefault
+            Dim util As Utilisateur = Session("Utilisateur")
+            Dim fich As Fichier = context.Fichier.Where(Function(x) x.Id = id AndAlso (x.Traitement.IdService = util.IdService OrElse util.IdRole = 3)).FirstOrDefault
             System.IO.File.Delete(Server.MapPath(fich.Path))
             context.Fichier.Remove(fich)
             context.SaveChanges()
