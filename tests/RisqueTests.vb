@@ -44,6 +44,12 @@ Public Class RisqueTests
             Assert.Contains("name=""srcMenace"" value=""3"" checked=""checked""", page)
             Assert.DoesNotContain("name=""srcMenace"" value=""1"" checked", page)
             Assert.Contains("<option selected=""selected"" value=""4"">", page)
+            ' An edit whose save fails (its gravity deleted meanwhile) leaves the saved risk as it was.
+            Dim saved = risk()
+            Post(agent, $"/{r.Item1}/Edit/{id}", {"srcMenace", "1", "idGravite", Db("SELECT MAX(Id) + 1 FROM Gravite"), "idVraisemblance", "2", "PrcpFond", "x"})
+            Assert.Equal(saved, risk())
+            Assert.Equal("4" & vbTab & "1", Db($"SELECT IdGravite, IdVraisemblance FROM {r.Item1} WHERE Id={risk()}"))
+            Assert.Equal("3", linked($"SourceMenace{r.Item1}s", "SourceMenace"))
         Next
     End Sub
 

@@ -270,6 +270,7 @@ Public Class AccesIllegitimeController
     Function Edit(id As Integer, srcMenace() As Long, srcRisque() As Long, msrRisque() As Long, idGravite As Long, idVraisemblance As Long, PrcpFond As String, MsrPrevue As String, AccIll As String, ModNonDesi As String, DispDonn As String, Precedent As String, Suivant As String, Sauvegarder As String, uploadFile As String, openPDF As String, ByVal file As HttpPostedFileBase, collection As FormCollection) As ActionResult
 
         Try
+            Dim transaction = context.Database.BeginTransaction() ' l'ancienne analyse n'est effacée qu'avec l'enregistrement de la nouvelle
             Try
                 Dim idTrt As Long = RouteData.Values("id")
                 log.Info(Session("Usr").ToString & " :Edition des accès illégitimes aux données pour le traitement :" & idTrt)
@@ -311,6 +312,8 @@ Public Class AccesIllegitimeController
                 trt.AccesIllegitime = aI
 
                 context.SaveChanges()
+                transaction.Commit()
+                transaction.Dispose()
                 If Not String.IsNullOrEmpty(uploadFile) Then
                     If file Is Nothing = False AndAlso Fichier.EstAutorise(file.FileName) Then
                         Dim stringPath As String = ""
@@ -362,6 +365,7 @@ Public Class AccesIllegitimeController
                 End If
 
             Catch ex As Exception
+                transaction.Dispose()
                 Dim idTrt As Long = RouteData.Values("id")
 
                 log.Fatal("Erreur lors de l'édition des accès illégitimes aux données pour le traitement :" & idTrt & Environment.NewLine & "Inner exception :" + Environment.NewLine + If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""), ex)

@@ -272,6 +272,7 @@ Public Class DisparitionDonneeController
                          , ByVal file As System.Web.HttpPostedFileBase, ByVal collection As FormCollection) As ActionResult
         Try
             Dim IdTraitement As Long
+            Dim transaction = context.Database.BeginTransaction() ' l'ancienne analyse n'est effacée qu'avec l'enregistrement de la nouvelle
             Try
                 IdTraitement = RouteData.Values("id")
 
@@ -349,6 +350,8 @@ Public Class DisparitionDonneeController
                 trt.IsActif = True
                 trt.DisparitionDonnee = msr
                 context.SaveChanges()
+                transaction.Commit()
+                transaction.Dispose()
 
 
                 If Not String.IsNullOrEmpty(uploadFile) Then
@@ -413,6 +416,7 @@ Public Class DisparitionDonneeController
 
                 Return RedirectToAction("Index", "Traitement")
             Catch ex As Exception
+                transaction.Dispose()
                 log.Fatal("Erreur lors de l'édition des mesures contre les risques de disparition de données pour le traitement :" & IdTraitement & Environment.NewLine &
                           "Inner exception :" & Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), ""), ex)
                 ViewBag.MesureTraitement = context.MesureTraitement.Where(Function(x) x.IdTraitement = IdTraitement).OrderBy(Function(x) x.Titre).ToList()

@@ -260,6 +260,7 @@ Namespace Controllers
         Function Edit(id As Integer, srcMenace As Long(), srcRisque As Long(), msrRisque As Long(), ByVal idGravite As Long, ByVal idVraisemblance As Long, ByVal PrcpFond As String, ByVal MsrPrevue As String, ByVal AccIll As String, ByVal ModNonDesi As String, ByVal DispDonn As String, ByVal Suivant As String, ByVal Sauvegarder As String, ByVal Precedent As String, uploadFile As String, ByVal openPDF As String, ByVal file As HttpPostedFileBase, collection As FormCollection) As ActionResult
             Try
                 Dim idTrt As Long
+                Dim transaction = context.Database.BeginTransaction() ' l'ancienne analyse n'est effacée qu'avec l'enregistrement de la nouvelle
                 Try
                     idTrt = CType(RouteData.Values("id"), Long)
                     log.Info(Session("Usr").ToString & " :Edition des mesures contre les risques de modification non désirées des données, pour le traitement :" & idTrt)
@@ -308,6 +309,8 @@ Namespace Controllers
 
                     trt.ModificationNonDesiree = modif
                     context.SaveChanges()
+                    transaction.Commit()
+                    transaction.Dispose()
 
                     'Si on clique upload
                     If Not String.IsNullOrEmpty(uploadFile) Then
@@ -376,6 +379,7 @@ Namespace Controllers
                     Return RedirectToAction("Edit", "DisparitionDonnee", New With {.id = trt.Id})
 
                 Catch ex As Exception
+                    transaction.Dispose()
                     log.Fatal("Erreur lors de l'édition des mesures contre les risques de modification non désirées des données, pour le traitement :" & idTrt & Environment.NewLine & "Inner exception :" & Environment.NewLine & If(ex.InnerException Is Nothing, "", ex.InnerException.ToString), ex)
 
                     'Lecture de la mesure courante puis redirection sur la bonne page en fonction
