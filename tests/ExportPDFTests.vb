@@ -46,6 +46,10 @@ Public Class ExportPDFTests
         Dim rh = Export(LogIn("claire.petit", "dpo"), "ExportAllByService", "true", "2")
         Assert.Contains("Nom :" & b, rh)
         Assert.DoesNotContain(a, rh)
+        ' An agent asking for another service gets his own.
+        Dim own = Export(LogIn("jean.dupont", "agent1"), "ExportAllByService", "true", "2")
+        Assert.Contains("Nom :" & a, own)
+        Assert.DoesNotContain(b, own)
     End Sub
 
     <Fact>
@@ -61,6 +65,9 @@ Public Class ExportPDFTests
         Assert.Contains("Nom :" & a, pdf)
         Assert.Contains(piece, pdf)
         Assert.DoesNotContain(other, pdf)
+        ' Another service's agent gets no PDF of it.
+        Dim refused = Post(LogIn("paul.durand", "agent2"), "/ExportPDF/Export", {"tous", "false", "ListeService", "2", "idService", "2", "ListeTrt", id, "ExportOneTrt", "x"})
+        Assert.Equal("text/html", refused.Content.Headers.ContentType?.MediaType)
     End Sub
 
     <Fact>

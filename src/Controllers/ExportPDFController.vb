@@ -87,13 +87,13 @@ Public Class ExportPDFController
                 If tous = True Then
                     log.Info(Session("Usr").ToString() + " :Export de l'ensemble des traitements du service :" + currentUsr.Service.Libelle)
                     _lstTrt = (From trt In context.Traitement
-                              Where trt.IsActif AndAlso trt.IdService = idService
+                              Where trt.IsActif AndAlso trt.IdService = currentUsr.IdService
                               Order By trt.Nom
                               Select trt).ToList()
                 Else
                     log.Info(Session("Usr").ToString() + " :Export de l'ensemble des traitements valide du service :" + currentUsr.Service.Libelle)
                     _lstTrt = (From trt In context.Traitement
-                              Where trt.IsActif AndAlso trt.IsValid AndAlso trt.IdService = idService
+                              Where trt.IsActif AndAlso trt.IsValid AndAlso trt.IdService = currentUsr.IdService
                               Order By trt.Nom
                               Select trt).ToList()
                 End If
@@ -103,7 +103,7 @@ Public Class ExportPDFController
             If _lstTrt IsNot Nothing AndAlso _lstTrt.Count > 0 Then Print(_lstTrt)
         ElseIf Not String.IsNullOrEmpty(ExportOneTrt) Then
 
-            Dim trt = context.Traitement.FirstOrDefault(Function(x) x.Id = ListeTrt)
+            Dim trt = context.Traitement.FirstOrDefault(Function(x) x.Id = ListeTrt AndAlso x.IsActif AndAlso (x.IdService = currentUsr.IdService OrElse currentUsr.IdRole = 3))
 
             log.Info(Session("Usr").ToString() + " :Export du traitement :" + If(trt IsNot Nothing, trt.Nom, String.Empty))
 
