@@ -12,6 +12,11 @@ Public Class AnnuaireTests
         Assert.Contains("/GestionRole/GererRole", page) ' the DPO's menu
         Dim wrong = Post(NewClient(), "/Login/Login", {"UserName", "jean.dupont", "Password", "agent1", "ConType", "LDAP"})
         Assert.Contains("Mauvais Login/Mot de passe", Text(wrong))
+        ' dupont's account name is part of jean.dupont's: he is signed in as himself.
+        Sql("INSERT INTO rgpd_registre.Utilisateur (DisplayName, LogonName, IdService, IdRole) SELECT 'Pierre Dupont', 'dupont', 2, 1 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM rgpd_registre.Utilisateur WHERE LogonName = 'dupont')")
+        Dim his = Text(GetPage(LogIn("dupont", "dupont-ad", "LDAP"), "/Traitement/Index"))
+        Assert.Contains("Pierre Dupont", his)
+        Assert.DoesNotContain("Jean Dupont", his)
     End Sub
 
     <Fact>

@@ -34,7 +34,7 @@ Public Class LoginController
                 log.Info("Connexion LDAP")
                 If ValidAccess(account.UserName, account.Password) Then
                     FormsAuthentication.SetAuthCookie(account.UserName, True)
-                    Session.Item("Utilisateur") = context.Utilisateur.FirstOrDefault(Function(x) x.LogonName.Contains(account.UserName))
+                    Session.Item("Utilisateur") = context.Utilisateur.FirstOrDefault(Function(x) x.LogonName = account.UserName)
                     Session.Item("Password") = account.Password
                     Session.Item("Usr") = account.UserName
                     If Session.Item("Utilisateur") IsNot Nothing Then
