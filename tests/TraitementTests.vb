@@ -99,9 +99,14 @@ Public Class TraitementTests
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM rgpd_registre.Fichier WHERE IdTraitement = " & id))
         Assert.False(File.Exists(disque))
 
-        ' The DPO, of a service without a contact, edits too: the contact stays the treatment's service's.
-        Editer(LogIn("claire.petit", "dpo"), id, "Sauvegarder", "avis DPO")
+        ' The DPO, of another service, edits too: the contact stays the treatment's service's.
+        Dim dpo = LogIn("claire.petit", "dpo")
+        Editer(dpo, id, "Sauvegarder", "avis DPO")
         Assert.Equal("avis DPO	Marie Martin", Sql("SELECT RemDPD, AgentContact FROM rgpd_registre.Traitement WHERE Id = " & id))
+        ' In a service that has no contact, the edit is saved and keeps the contact the row had.
+        Sql($"INSERT INTO rgpd_registre.Service (Libelle) VALUES ('Sans contact {id}'); UPDATE rgpd_registre.Traitement SET IdService = LAST_INSERT_ID() WHERE Id = {id}")
+        Editer(dpo, id, "Sauvegarder", "second avis")
+        Assert.Equal("second avis	Marie Martin", Sql("SELECT RemDPD, AgentContact FROM rgpd_registre.Traitement WHERE Id = " & id))
     End Sub
 
     <Fact>

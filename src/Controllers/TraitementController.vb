@@ -479,7 +479,7 @@ Public Class TraitementController
                 Trt.IdService = util.IdService
                 Trt.AgentEncodeur = util.DisplayName
             End If
-            Trt.AgentContact = context.Utilisateur.Where(Function(x) x.IdRole = 2 AndAlso x.IdService = Trt.IdService).FirstOrDefault.DisplayName
+            Trt.AgentContact = If(context.Utilisateur.Where(Function(x) x.IdRole = 2 AndAlso x.IdService = Trt.IdService).FirstOrDefault?.DisplayName, Trt.AgentContact)
             Trt.DateModif = Date.Now
             Trt.IsActif = True
 
