@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+
 ''' <summary>
 ''' The twelve lookup lists of the register: add an entry, edit the whole list, delete an entry
 ''' (also one that a processing activity uses). Each list's table has the controller's name.
@@ -7,9 +9,15 @@ Public Class LookupTests
         "PersonneConcernee", "DureeConservationDonnee", "FinaliteDonnee", "LegitimationCaracterePersonnel",
         "LegitimationCaractereSensible", "SourceMenace", "SourceRisque", "Gravite", "Vraisemblance"}
 
+    ''' <summary>Posts the form of a page with the anti-forgery token the page holds, as a browser does.</summary>
+    Private Shared Function PostForm(client As HttpClient, path As String, fields As String()) As HttpResponseMessage
+        Dim token = Regex.Match(Text(GetPage(client, path)), "name=""__RequestVerificationToken"" type=""hidden"" value=""([^""]*)""").Groups(1).Value
+        Return Post(client, path, {"__RequestVerificationToken", token}.Concat(fields).ToArray())
+    End Function
+
     ''' <summary>Adds an entry through the list's Create page and returns its id.</summary>
     Private Shared Function Add(client As HttpClient, list As String, label As String, Optional tooltip As String = "") As String
-        Dim res = Post(client, $"/{list}/Create", {"Libelle", label, "Tooltip", tooltip})
+        Dim res = PostForm(client, $"/{list}/Create", {"Libelle", label, "Tooltip", tooltip})
         Assert.Equal($"/{list}/Create", res.Headers.Location?.OriginalString)
         Return Sql($"SELECT Id FROM rgpd_registre.{list} WHERE Libelle = '{label}'")
     End Function
@@ -23,9 +31,9 @@ Public Class LookupTests
             Add(client, list, label, "Une description")
             Assert.Contains("L'entrée a été ajoutée.", Text(GetPage(client, $"/{list}/Create")))
             Assert.DoesNotContain("L'entrée a été ajoutée.", Text(GetPage(client, $"/{list}/Create")))
-            Assert.Contains("déjà défini", Text(Post(client, $"/{list}/Create", {"Libelle", label, "Tooltip", ""})))
+            Assert.Contains("déjà défini", Text(PostForm(client, $"/{list}/Create", {"Libelle", label, "Tooltip", ""})))
             ' Gravite and Vraisemblance have no Required label: an empty one fails in the action, without a message.
-            Dim empty = Text(Post(client, $"/{list}/Create", {"Libelle", "", "Tooltip", tag}))
+            Dim empty = Text(PostForm(client, $"/{list}/Create", {"Libelle", "", "Tooltip", tag}))
             If list <> "Gravite" AndAlso list <> "Vraisemblance" Then Assert.Contains("field-validation-error", empty)
             Assert.Equal("1", Sql($"SELECT COUNT(*) FROM rgpd_registre.{list} WHERE Libelle = '{label}' OR Tooltip = '{tag}'"))
         Next
@@ -39,8 +47,10 @@ Public Class LookupTests
             Dim a = Add(client, list, $"Edit {tag} {list}")
             Dim b = Add(client, list, $"Autre {tag} {list}", "Ancienne")
             Assert.Contains($"name=""id"" value=""{a}""", Text(GetPage(client, $"/{list}/Edit")))
-            Dim res = Post(client, $"/{list}/Edit", {"id", a, "Libelle", $"Renommé {tag} {list}", "Tooltip", "Description A",
-                                                     "id", b, "Libelle", $"Autre {tag} {list}", "Tooltip", "Description B"})
+            ' An entry deleted meanwhile (the first id) is passed over.
+            Dim res = PostForm(client, $"/{list}/Edit", {"id", Sql($"SELECT MAX(Id) + 1 FROM rgpd_registre.{list}"), "Libelle", "Supprimée", "Tooltip", "",
+                                                         "id", a, "Libelle", $"Renommé {tag} {list}", "Tooltip", "Description A",
+                                                         "id", b, "Libelle", $"Autre {tag} {list}", "Tooltip", "Description B"})
             Assert.Equal($"/{list}/Edit", res.Headers.Location?.OriginalString)
             Assert.Equal($"Renommé {tag} {list}|Description A{vbLf}Autre {tag} {list}|Description B",
                          Sql($"SELECT CONCAT(Libelle, '|', Tooltip) FROM rgpd_registre.{list} WHERE Id IN ({a}, {b}) ORDER BY Id"))
@@ -69,8 +79,11 @@ Public Class LookupTests
             + (SELECT COUNT(*) FROM sourcerisqueaccesillegitimes s JOIN traitement t ON t.IdAccesIll = s.AccesIllegitime_Id WHERE t.Id = {trt})"
         Assert.Equal("5", Sql(links))
 
+        ' A post that does not come from the page (without its anti-forgery token) deletes nothing.
+        Post(client, "/SupportDonnee/Delete", {"Id", ids("SupportDonnee"), "Libelle", $"Suppr {tag} SupportDonnee"})
+        Assert.Equal("1", Sql($"SELECT COUNT(*) FROM rgpd_registre.SupportDonnee WHERE Id = {ids("SupportDonnee")}"))
         For Each list In Lists
-            Dim res = Post(client, $"/{list}/Delete", {"Id", ids(list), "Libelle", $"Suppr {tag} {list}"})
+            Dim res = PostForm(client, $"/{list}/Delete", {"Id", ids(list), "Libelle", $"Suppr {tag} {list}"})
             Assert.Equal($"/{list}/Delete", res.Headers.Location?.OriginalString)
             Assert.Contains("L'entrée a été supprimée.", Text(GetPage(client, $"/{list}/Delete")))
             Assert.Equal("0", Sql($"SELECT COUNT(*) FROM rgpd_registre.{list} WHERE Id = {ids(list)}"))

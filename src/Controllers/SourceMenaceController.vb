@@ -83,11 +83,11 @@ Namespace Controllers
                 For Each _id As Long In id
                     src = context.SourceMenace.FirstOrDefault(Function(x) x.Id = _id)
 
-                    If (src.Libelle Is Nothing OrElse Not src.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
+                    If src IsNot Nothing AndAlso (src.Libelle Is Nothing OrElse Not src.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
                         src.Libelle = Libelle(i)
                     End If
 
-                    If (src.Tooltip Is Nothing OrElse Not src.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
+                    If src IsNot Nothing AndAlso (src.Tooltip Is Nothing OrElse Not src.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
                         src.Tooltip = Tooltip(i)
                     End If
 
@@ -125,7 +125,7 @@ Namespace Controllers
                         Dim lst As List(Of SourceMenace) = t.ModificationNonDesiree.SourceMenace.ToList()
                         For Each fin As SourceMenace In lst
                             If fin.Id = _id Then
-                                lst.Remove(fin)
+                                t.ModificationNonDesiree.SourceMenace.Remove(fin)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -136,7 +136,7 @@ Namespace Controllers
                         Dim lst As List(Of SourceMenace) = t.AccesIllegitime.SourceMenace.ToList()
                         For Each fin As SourceMenace In lst
                             If fin.Id = _id Then
-                                lst.Remove(fin)
+                                t.AccesIllegitime.SourceMenace.Remove(fin)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -147,7 +147,7 @@ Namespace Controllers
                         Dim lst As List(Of SourceMenace) = t.DisparitionDonnee.SourceMenace.ToList()
                         For Each fin As SourceMenace In lst
                             If fin.Id = _id Then
-                                lst.Remove(fin)
+                                t.DisparitionDonnee.SourceMenace.Remove(fin)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -248,11 +248,11 @@ Namespace Controllers
 
                     src = context.SourceRisque.FirstOrDefault(Function(x) x.Id = _id)
 
-                    If (src.Libelle Is Nothing OrElse Not src.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
+                    If src IsNot Nothing AndAlso (src.Libelle Is Nothing OrElse Not src.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
                         src.Libelle = Libelle(i)
                     End If
 
-                    If (src.Tooltip Is Nothing OrElse Not src.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
+                    If src IsNot Nothing AndAlso (src.Tooltip Is Nothing OrElse Not src.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
                         src.Tooltip = Tooltip(i)
                     End If
 
@@ -289,7 +289,7 @@ Namespace Controllers
                         Dim lst As List(Of SourceRisque) = t.ModificationNonDesiree.SourceRisque.ToList()
                         For Each fin As SourceRisque In lst
                             If fin.Id = _id Then
-                                lst.Remove(fin)
+                                t.ModificationNonDesiree.SourceRisque.Remove(fin)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -300,7 +300,7 @@ Namespace Controllers
                         Dim lst As List(Of SourceRisque) = t.AccesIllegitime.SourceRisque.ToList()
                         For Each fin As SourceRisque In lst
                             If fin.Id = _id Then
-                                lst.Remove(fin)
+                                t.AccesIllegitime.SourceRisque.Remove(fin)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -311,7 +311,7 @@ Namespace Controllers
                         Dim lst As List(Of SourceRisque) = t.DisparitionDonnee.SourceRisque.ToList()
                         For Each fin As SourceRisque In lst
                             If fin.Id = _id Then
-                                lst.Remove(fin)
+                                t.DisparitionDonnee.SourceRisque.Remove(fin)
                                 context.SaveChanges()
                                 Exit For
                             End If

@@ -13,6 +13,7 @@ Public Class SupportDonneeController
         Return View()
     End Function
     <HttpPost>
+    <ValidateAntiForgeryToken>
     Function Create(support As SupportDonnee) As ActionResult
         log.Info(Session("Usr").ToString + " :Création d'un nouveau type de support de conservation des données :" + support.Libelle)
         Dim isUsed As Boolean = False
@@ -52,6 +53,7 @@ Public Class SupportDonneeController
         Return View(context.SupportDonnee.OrderBy(Function(x) x.Libelle).ToList)
     End Function
     <HttpPost>
+    <ValidateAntiForgeryToken>
     Function Edit(id() As Long, Libelle() As String, Tooltip() As String) As ActionResult
         Try
             log.Info(Session("Usr").ToString + " :Mise à jours des types de support de conservation des données.")
@@ -59,10 +61,10 @@ Public Class SupportDonneeController
             Dim i As Integer = 0
             For Each item In id
                 modif = context.SupportDonnee.FirstOrDefault(Function(x) x.Id = item)
-                If modif.Libelle Is Nothing OrElse Not modif.Libelle.ToLower.Equals(Libelle(i).ToLower) Then
+                If modif IsNot Nothing AndAlso (modif.Libelle Is Nothing OrElse Not modif.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
                     modif.Libelle = Libelle(i)
                 End If
-                If modif.Tooltip Is Nothing OrElse Not modif.Tooltip.ToLower.Equals(Tooltip(i).ToLower) Then
+                If modif IsNot Nothing AndAlso (modif.Tooltip Is Nothing OrElse Not modif.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
                     modif.Tooltip = Tooltip(i)
                 End If
                 context.SaveChanges()
@@ -80,6 +82,7 @@ Public Class SupportDonneeController
         Return View(context.SupportDonnee.OrderBy(Function(x) x.Libelle).ToList)
     End Function
     <HttpPost>
+    <ValidateAntiForgeryToken>
     Function Delete(support As SupportDonnee) As ActionResult
         Try
             log.Info(Session("Usr").ToString + " :Suppression d'un type de support de conservation des données :" + support.Libelle)

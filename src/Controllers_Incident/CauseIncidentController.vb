@@ -69,7 +69,7 @@ Namespace Controllers_Incident
                     Dim _i As Integer = id(i)
                     elt = ctx.CauseIncident.FirstOrDefault(Function(x) x.Id = _i)
 
-                    If Not String.IsNullOrEmpty(Libelle(i)) Then
+                    If Not String.IsNullOrEmpty(Libelle(i)) AndAlso elt IsNot Nothing Then
                         elt.Libelle = Libelle(i)
                         ctx.SaveChanges()
                     End If

@@ -70,7 +70,7 @@ Public Class LieuIncidentController
             For i = 0 To id.Count - 1
                 dummyLieu = CInt(id(i))
                 lieuChoisi = ctx.LieuIncident.FirstOrDefault(Function(x) x.Id = dummyLieu)
-                If String.IsNullOrEmpty(Libelle(i)) = False Then
+                If String.IsNullOrEmpty(Libelle(i)) = False AndAlso lieuChoisi IsNot Nothing Then
                     lieuChoisi.Libelle = Libelle(i)
                     ctx.SaveChanges()
                 End If

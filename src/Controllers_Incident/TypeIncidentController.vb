@@ -51,7 +51,7 @@ Public Class TypeIncidentController
             For i = 0 To id.Count - 1
                 currentTypeItendifiant = CInt(id(i))
                 typeChoisi = ctx.TypeIncident.FirstOrDefault(Function(x) x.Id = currentTypeItendifiant)
-                If String.IsNullOrEmpty(Libelle(i)) = False Then
+                If String.IsNullOrEmpty(Libelle(i)) = False AndAlso typeChoisi IsNot Nothing Then
                     typeChoisi.Libelle = Libelle(i)
                     ctx.SaveChanges()
                 End If

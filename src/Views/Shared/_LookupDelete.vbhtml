@@ -1,5 +1,8 @@
 @* A lookup list, one form per entry posting its Id (and Libelle, only logged); the deletion just made is shown once. *@
 @ModelType IEnumerable(Of Object)
+@Code
+    Dim jeton = Html.AntiForgeryToken() ' one anti-forgery token, hence one cookie, for all the forms of the page
+End Code
 @If Session("Supprime") IsNot Nothing Then
     @<p class="succes">L'entrée a été supprimée.</p>
     Session.Remove("Supprime")
@@ -15,6 +18,7 @@ Else
                 <td>@item.Tooltip</td>
                 <td>
                     @Using Html.BeginForm()
+                        @jeton
                         @<input type="hidden" name="Id" value="@item.Id" />
                         @<input type="hidden" name="Libelle" value="@item.Libelle" />
                         @<input type="submit" value="Supprimer" onclick="return confirm('Supprimer cette entrée ?');" />

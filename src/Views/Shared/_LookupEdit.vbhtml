@@ -4,6 +4,7 @@
     @<p class="erreur">La liste n'a pas pu être enregistrée.</p>
 Else
     Using Html.BeginForm()
+        @Html.AntiForgeryToken()
         @<table>
             <tr><th>Nom</th><th>Description (optionnel)</th></tr>
             @For Each item In Model

@@ -5,6 +5,7 @@ End Code
 <h2>@ViewBag.Title</h2>
 @Html.Partial("_LookupAjout")
 @Using Html.BeginForm("Create", "SupportDonnee", FormMethod.Post)
+    @Html.AntiForgeryToken()
     @<p>
         @Html.LabelFor(Function(m) m.Libelle)<br />
         @Html.TextBoxFor(Function(m) m.Libelle)
