@@ -39,6 +39,14 @@ Public Class IncidentTests
         Assert.NotEqual("", id)
         Assert.Equal($"{other}{vbTab}NULL{vbLf}{AutreType()}{vbTab}clé USB", Q($"SELECT IdTypeIncident, TxtAutre FROM TypeIncident_Incident WHERE IdIncident = {id} ORDER BY IdTypeIncident"))
         Assert.Equal(MakePdf(nom), File.ReadAllBytes(Path.Combine(Environment.GetEnvironmentVariable("RGPD_APP"), "FichierIncident", nom & ".pdf")))
+        ' A second file of the same name, its extension in capitals, is renamed; a server page is not kept.
+        Dim twice = Unique("Rapport-") & ".PDF"
+        Declarer(client, Unique("Incident-"), (twice, MakePdf("1")))
+        Dim second = Declarer(client, Unique("Incident-"), (twice, MakePdf("2")))
+        Assert.Equal(twice.Replace(".PDF", "_(1).PDF"), Q($"SELECT f.Nom FROM Incident i JOIN FichierIncident f ON f.Id = i.IdFichierIncident WHERE i.Id = {second}"))
+        Dim page = Unique("page-")
+        Assert.Equal("NULL", Q($"SELECT IFNULL(IdFichierIncident, 'NULL') FROM Incident WHERE Id = {Declarer(client, page, (page & ".aspx", MakePdf(page)))}"))
+        Assert.False(File.Exists(Path.Combine(Environment.GetEnvironmentVariable("RGPD_APP"), "FichierIncident", page & ".aspx")))
 
         Dim refused = Post(client, "/Incident/Create", Form(client, "/Incident/Create", ""))
         Assert.Equal(HttpStatusCode.OK, refused.StatusCode)

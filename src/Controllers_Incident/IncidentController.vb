@@ -114,14 +114,14 @@ Public Class IncidentController
             ModelState.Remove("IdTypeIncident")
 
             If ModelState.IsValid Then
-                If Not file Is Nothing Then
+                If Not file Is Nothing AndAlso Path.GetExtension(file.FileName).ToLowerInvariant() = ".pdf" Then
                     pdfName = Path.GetFileName(file.FileName)
 					'Teste si il y a des doublons de noms de fichiers dans le dossier PDF
 					Dim lstPDF As String() = Directory.GetFiles(Server.MapPath("~/FichierIncident"))
 					Dim cpt As Integer = 0
 					While lstPDF.Contains(Server.MapPath("~/FichierIncident/" & pdfName))
 						cpt += 1
-                        pdfName = pdfName.Insert(pdfName.LastIndexOf(".pdf"), "_(" & cpt & ")")
+                        pdfName = pdfName.Insert(pdfName.LastIndexOf(".pdf", StringComparison.OrdinalIgnoreCase), "_(" & cpt & ")")
                     End While
                     chemin = System.IO.Path.Combine(Server.MapPath("~/FichierIncident"), pdfName)
                     file.SaveAs(chemin)
@@ -205,7 +205,7 @@ Public Class IncidentController
         Dim id2 As Long = 0
         Dim incident = ctxIncident.Incident.FirstOrDefault(Function(x) x.Id = id)
 
-		log.Info(Session("Usr").ToString() & " :Edition de l'incident :" & incident.Nom & " | ID :" & incident.Id)
+		log.Info(Session("Usr").ToString() & " :Edition de l'incident :" & incident?.Nom & " | ID :" & incident?.Id)
         Dim fichier As FichierIncident = Nothing
         Dim pdfName As String = String.Empty
         Dim chemin As String = String.Empty
@@ -214,14 +214,14 @@ Public Class IncidentController
 
 			If Not incident Is Nothing AndAlso ModelState.IsValid Then
                 'pdf name
-                If Not file Is Nothing Then
+                If Not file Is Nothing AndAlso Path.GetExtension(file.FileName).ToLowerInvariant() = ".pdf" Then
                     pdfName = Path.GetFileName(file.FileName)
 					'Teste si il y a des doublons de noms de fichiers dans le dossier PDF
 					Dim lstPDF As String() = Directory.GetFiles(Server.MapPath("~/FichierIncident"))
 					Dim cpt As Integer = 0
 					While lstPDF.Contains(Server.MapPath("~/FichierIncident/" & pdfName))
 						cpt += 1
-                        pdfName = pdfName.Insert(pdfName.LastIndexOf(".pdf"), "_(" & cpt & ")")
+                        pdfName = pdfName.Insert(pdfName.LastIndexOf(".pdf", StringComparison.OrdinalIgnoreCase), "_(" & cpt & ")")
                     End While
                     chemin = System.IO.Path.Combine(Server.MapPath("~/FichierIncident"), pdfName)
                     file.SaveAs(chemin)
@@ -270,7 +270,7 @@ Public Class IncidentController
                 ViewBag.LieuIncident = ctxIncident.LieuIncident.ToList
                 ViewBag.CauseIncident = ctxIncident.CauseIncident.ToList
                 ViewBag.TypeIncident = ctxIncident.TypeIncident.ToList
-                Return View()
+                Return View(incid)
             End If
         Catch ex As DbEntityValidationException
             Dim errorMessages As String = String.Empty
@@ -284,13 +284,13 @@ Public Class IncidentController
             ViewBag.LieuIncident = ctxIncident.LieuIncident.ToList
             ViewBag.CauseIncident = ctxIncident.CauseIncident.ToList
             ViewBag.TypeIncident = ctxIncident.TypeIncident.ToList
-            Return View()
+            Return View(incid)
         Catch ex As Exception
 			log.Fatal("Erreur lors de l'édition d'un incident :" & incident.Nom & " | ID:" & incident.Id)
             ViewBag.LieuIncident = ctxIncident.LieuIncident.ToList
             ViewBag.CauseIncident = ctxIncident.CauseIncident.ToList
             ViewBag.TypeIncident = ctxIncident.TypeIncident.ToList
-            Return View()
+            Return View(incid)
         End Try
 
 	End Function

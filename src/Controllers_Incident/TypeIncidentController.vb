@@ -88,7 +88,7 @@ Public Class TypeIncidentController
             ctx.TypeIncident_Incident.RemoveRange(ctx.TypeIncident_Incident.Where(Function(x) listIdTypeIncident.Contains(x.IdTypeIncident) AndAlso listIdIncident.Contains(x.IdIncident)).ToList)
             ctx.SaveChanges()
 
-            ctx.TypeIncident.Remove(ctx.TypeIncident.FirstOrDefault(Function(x) x.Id = _type.Id))
+            ctx.TypeIncident.RemoveRange(ctx.TypeIncident.Where(Function(x) x.Id = _type.Id))
             ctx.SaveChanges()
             Session("Supprime") = True
             Return RedirectToAction("Delete", "TypeIncident")
