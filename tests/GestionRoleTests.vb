@@ -35,4 +35,24 @@ Public Class GestionRoleTests
         AssertSelected(Text(Post(dpo, "/GestionRole/WhatCall", {"usr", "4"})), "Ressources humaines", "Sophie Bernard", "contact")
         Assert.Equal(before, Sql(roles))
     End Sub
+
+    <Fact>
+    Public Sub AServiceWithNoUserIsShownAndCanBeLeft()
+        ' Sorting first, the new service is the one the page opens on.
+        Sql("INSERT INTO rgpd_registre.Service (Libelle) VALUES ('Achats')")
+        Try
+            Dim id = Sql("SELECT Id FROM rgpd_registre.Service WHERE Libelle = 'Achats'")
+            Dim roles = "SELECT GROUP_CONCAT(IdRole ORDER BY Id) FROM rgpd_registre.Utilisateur"
+            Dim before = Sql(roles)
+            Dim dpo = LogIn("claire.petit", "dpo")
+            AssertSelected(Text(GetPage(dpo, "/GestionRole/GererRole")), "Achats")
+            ' With no user to post, picking another service or Attribuer.
+            AssertSelected(Text(Post(dpo, "/GestionRole/AttribuerRole", {"Service", "3", "Role", "1"})), "Direction", "Claire Petit", "dpd")
+            AssertSelected(Text(Post(dpo, "/GestionRole/AttribuerRole", {"Service", id, "usr", "5", "Role", "1"})), "Achats")
+            AssertSelected(Text(Post(dpo, "/GestionRole/AttribuerRole", {"Service", id, "Role", "1", "Attribuer", "Attribuer"})), "Achats")
+            Assert.Equal(before, Sql(roles))
+        Finally
+            Sql("DELETE FROM rgpd_registre.Service WHERE Libelle = 'Achats'")
+        End Try
+    End Sub
 End Class

@@ -21,10 +21,10 @@ Public Class GestionRoleController
         ViewBag.Utilisateur = UsrCurr
         ViewBag.Role = ctx.Role.ToList()
         'on souhaite que CurrUsrRole soit l'id de role du premier Utilisateur
-        Dim CurrUsrRoleId As Int64 = UsrCurr(0).IdRole 'l'id du role de cet utilisateur
+        Dim CurrUsrRoleId As Int64 = If(UsrCurr.FirstOrDefault()?.IdRole, 0) 'l'id du role de cet utilisateur, s'il y en a un
         ViewBag.CurrUsrRole = CurrUsrRoleId
         ViewBag.CurrServ = CType(ViewBag.Service, List(Of Service))(0).Id
-        ViewBag.CurrUsr = UsrCurr(0).Id
+        ViewBag.CurrUsr = UsrCurr.FirstOrDefault()?.Id
         ViewBag.Hidden = "none"
         Return View()
     End Function
@@ -44,24 +44,24 @@ Public Class GestionRoleController
     End Function
 
     <HttpPost()> _
-    Function AttribuerRole(Service As Int64, usr As Int64, Role As Int64, Attribuer As String) As ActionResult
+    Function AttribuerRole(Service As Int64, usr As Int64?, Role As Int64, Attribuer As String) As ActionResult
 
         ViewBag.Service = ctx.Service.OrderBy(Function(x) x.Libelle).ToList()
         ViewBag.Role = ctx.Role.ToList()
         Dim UserList As List(Of Utilisateur) = ctx.Utilisateur.Where(Function(x) x.IdService = Service).OrderBy(Function(x) x.DisplayName).ToList()
         ViewBag.Utilisateur = UserList
         Dim UsrCurr As Utilisateur = ctx.Utilisateur.FirstOrDefault(Function(x) x.Id = usr)
-        If UsrCurr.IdService <> Service Then
-            Dim CurrUsrRoleId As Int64 = UserList(0).IdRole
+        If UsrCurr Is Nothing OrElse UsrCurr.IdService <> Service Then
+            Dim CurrUsrRoleId As Int64 = If(UserList.FirstOrDefault()?.IdRole, 0)
             ViewBag.CurrUsrRole = CurrUsrRoleId
-            ViewBag.CurrUsr = UserList(0).Id
+            ViewBag.CurrUsr = UserList.FirstOrDefault()?.Id
             ViewBag.CurrServ = Service
         Else
             ViewBag.CurrUsrRole = UsrCurr.IdRole
             ViewBag.CurrUsr = UsrCurr.Id
             ViewBag.CurrServ = UsrCurr.IdService
         End If
-        If String.IsNullOrEmpty(Attribuer) = False Then
+        If String.IsNullOrEmpty(Attribuer) = False AndAlso UsrCurr IsNot Nothing Then
             Dim UsrToUpdate As Utilisateur = ctx.Utilisateur.FirstOrDefault(Function(x) x.Id = usr)
             UsrToUpdate.Role = ctx.Role.FirstOrDefault(Function(x) x.Id = Role)
             ctx.SaveChanges()
