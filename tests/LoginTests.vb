@@ -21,5 +21,7 @@ Public Class LoginTests
         Dim res = GetPage(client, "/Login/Disconnect")
         Assert.Equal("/", res.Headers.Location?.OriginalString)
         Assert.DoesNotContain("Jean Dupont", Text(GetPage(client, "/Traitement/Index")))
+        ' With no session, as once it has expired.
+        Assert.Equal("/", GetPage(NewClient(), "/Login/Disconnect").Headers.Location?.OriginalString)
     End Sub
 End Class

@@ -68,7 +68,7 @@ Public Class LoginController
     End Function
 
     Function Disconnect() As ActionResult
-        log.Info("Déconnection de l'utilisateur :" & Session("Usr").ToString)
+        log.Info("Déconnection de l'utilisateur :" & Session("Usr")?.ToString)
         FormsAuthentication.SignOut()
         Session.Item("Utilisateur") = Nothing
         Session.Item("Password") = Nothing
