@@ -567,11 +567,13 @@ Public Class ExportPDFController
                                             document.AddPage(_page)
                                         Next
                                     Catch ex As Exception
+                                        log.Fatal("Erreur lors de la lecture du fichier PDF :" & currentDoc.Path, ex)
                                     End Try
                                 ElseIf currentDoc.Nom.EndsWith(".txt") Then
                                     Dim reader As StreamReader = New StreamReader(Server.MapPath(currentDoc.Path))
                                     Dim str As String = String.Empty
                                     str = reader.ReadToEnd()
+                                    reader.Close()
                                     lstStr = CoupeTexte(str)
                                     NewPagePlainText(currentY, lstStr)
                                     gfx.DrawString("Fichier texte :" + currentDoc.Nom, fontSouligne, XBrushes.Black, currentX, currentY)
@@ -584,65 +586,73 @@ Public Class ExportPDFController
 
                                 ElseIf currentDoc.Nom.ToLower().EndsWith(".doc") OrElse currentDoc.Nom.ToLower().EndsWith(".docx") Then
                                     Dim wordApp As New Microsoft.Office.Interop.Word.Application
-                                    Dim parDefau As Object = System.Reflection.Missing.Value
-                                    wordApp.Visible = False
-                                    wordApp.ScreenUpdating = False
-                                    Dim fileName As Object = currentDoc.Path
+                                    Try
+                                        Dim parDefau As Object = System.Reflection.Missing.Value
+                                        wordApp.Visible = False
+                                        wordApp.ScreenUpdating = False
+                                        Dim fileName As Object = currentDoc.Path
 
 
-                                    Dim docs = wordApp.Documents
-                                    Dim wordDoc = docs.Open(Server.MapPath(fileName.ToString()), parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau)
-                                    wordDoc.Activate()
+                                        Dim docs = wordApp.Documents
+                                        Dim wordDoc = docs.Open(Server.MapPath(fileName.ToString()), parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau)
+                                        wordDoc.Activate()
 
-                                    Dim outputFileName As Object = Nothing
-
-
-                                    If fileName.ToString().ToLower().EndsWith(".doc") Then
-                                        outputFileName = wordDoc.FullName.ToLower().Replace(".doc", ".pdf")
-                                    ElseIf fileName.ToString().ToLower().EndsWith(".docx") Then
-                                        outputFileName = wordDoc.FullName.ToLower().Replace(".docx", ".pdf")
-                                    End If
-                                    Dim pdfFormat As Object = Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatPDF
-                                    wordDoc.SaveAs(outputFileName, pdfFormat, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau)
+                                        Dim outputFileName As Object = Nothing
 
 
-                                    Dim paramDefautSaveOption As Object = Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges
-                                    wordDoc.Close(paramDefautSaveOption, parDefau, parDefau)
-                                    Dim pdfDoc As PdfDocument = PdfReader.Open(outputFileName.ToString(), PdfDocumentOpenMode.Import)
-                                    For i = 0 To pdfDoc.PageCount - 1
-                                        _page = pdfDoc.Pages(i)
-                                        document.AddPage(_page)
-                                    Next
+                                        If fileName.ToString().ToLower().EndsWith(".doc") Then
+                                            outputFileName = wordDoc.FullName.ToLower().Replace(".doc", ".pdf")
+                                        ElseIf fileName.ToString().ToLower().EndsWith(".docx") Then
+                                            outputFileName = wordDoc.FullName.ToLower().Replace(".docx", ".pdf")
+                                        End If
+                                        Dim pdfFormat As Object = Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatPDF
+                                        wordDoc.SaveAs(outputFileName, pdfFormat, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau, parDefau)
 
+
+                                        Dim paramDefautSaveOption As Object = Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges
+                                        wordDoc.Close(paramDefautSaveOption, parDefau, parDefau)
+                                        Dim pdfDoc As PdfDocument = PdfReader.Open(outputFileName.ToString(), PdfDocumentOpenMode.Import)
+                                        For i = 0 To pdfDoc.PageCount - 1
+                                            _page = pdfDoc.Pages(i)
+                                            document.AddPage(_page)
+                                        Next
+
+                                    Finally
+                                        wordApp.Quit()
+                                    End Try
                                 ElseIf currentDoc.Nom.ToLower().EndsWith(".xls") OrElse currentDoc.Nom.ToLower().EndsWith(".xlsx") OrElse currentDoc.Nom.ToLower().EndsWith(".xlk") Then
                                     Dim excelApp As New Microsoft.Office.Interop.Excel.Application()
-                                    excelApp.Visible = False
-                                    excelApp.ScreenUpdating = False
-                                    Dim fileName As Object = currentDoc.Path
-                                    Dim wBk As Workbook = excelApp.Workbooks.Open(Server.MapPath(fileName.ToString()))
-                                    wBk.Activate()
-                                    Dim outputFile As Object = Nothing
-                                    If wBk.FullName.ToLower().EndsWith("xls") Then
-                                        outputFile = wBk.FullName.ToLower().Replace(".xls", ".pdf")
-                                    ElseIf wBk.FullName.ToLower().EndsWith("xlsx") Then
-                                        outputFile = wBk.FullName.ToLower().Replace(".xlsx", ".pdf")
-                                    ElseIf wBk.FullName.ToLower().EndsWith("xlk") Then
-                                        outputFile = wBk.FullName.ToLower().Replace(".xlk", ".pdf")
-                                    End If
-
-                                    Dim pdf As Object = 57
                                     Try
-                                        wBk.SaveAs(outputFile, pdf)
-                                    Catch ex As Exception
-                                    End Try
+                                        excelApp.Visible = False
+                                        excelApp.ScreenUpdating = False
+                                        Dim fileName As Object = currentDoc.Path
+                                        Dim wBk As Workbook = excelApp.Workbooks.Open(Server.MapPath(fileName.ToString()))
+                                        wBk.Activate()
+                                        Dim outputFile As Object = Nothing
+                                        If wBk.FullName.ToLower().EndsWith("xls") Then
+                                            outputFile = wBk.FullName.ToLower().Replace(".xls", ".pdf")
+                                        ElseIf wBk.FullName.ToLower().EndsWith("xlsx") Then
+                                            outputFile = wBk.FullName.ToLower().Replace(".xlsx", ".pdf")
+                                        ElseIf wBk.FullName.ToLower().EndsWith("xlk") Then
+                                            outputFile = wBk.FullName.ToLower().Replace(".xlk", ".pdf")
+                                        End If
 
-                                    Dim option_ As Object = XlSaveAction.xlDoNotSaveChanges
-                                    wBk.Close(option_)
-                                    Dim pdfDoc As PdfDocument = PdfReader.Open(outputFile.ToString(), PdfDocumentOpenMode.Import)
-                                    For i = 0 To pdfDoc.PageCount - 1
-                                        _page = pdfDoc.Pages(i)
-                                        document.AddPage(_page)
-                                    Next
+                                        Dim pdf As Object = 57
+                                        Try
+                                            wBk.SaveAs(outputFile, pdf)
+                                        Catch ex As Exception
+                                        End Try
+
+                                        Dim option_ As Object = XlSaveAction.xlDoNotSaveChanges
+                                        wBk.Close(option_)
+                                        Dim pdfDoc As PdfDocument = PdfReader.Open(outputFile.ToString(), PdfDocumentOpenMode.Import)
+                                        For i = 0 To pdfDoc.PageCount - 1
+                                            _page = pdfDoc.Pages(i)
+                                            document.AddPage(_page)
+                                        Next
+                                    Finally
+                                        excelApp.Quit()
+                                    End Try
                                 End If
                             Catch ex As Exception
                             End Try
@@ -669,9 +679,9 @@ Public Class ExportPDFController
             ms.Close()
             Response.End()
         Catch ex As System.IO.IOException
-            log.Fatal("Erreur lors du téléchargement de l'export PDG. Fichier déjà ouvert." + Environment.NewLine + "Inner exception :" + Environment.NewLine + ex.InnerException.ToString(), ex)
+            log.Fatal("Erreur lors du téléchargement de l'export PDG. Fichier déjà ouvert." + Environment.NewLine + "Inner exception :" + Environment.NewLine + ex.InnerException?.ToString(), ex)
         Catch ex As Exception
-            log.Fatal("Erreur lors du téléchargement de l'export PDF." + Environment.NewLine + "Inner exception :" + Environment.NewLine + ex.InnerException.ToString(), ex)
+            log.Fatal("Erreur lors du téléchargement de l'export PDF." + Environment.NewLine + "Inner exception :" + Environment.NewLine + ex.InnerException?.ToString(), ex)
         End Try
 
     End Sub

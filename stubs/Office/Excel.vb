@@ -12,6 +12,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Public Property Visible As Boolean
         Public Property ScreenUpdating As Boolean
         Public ReadOnly Property Workbooks As New Workbooks()
+
+        ' No process stands behind this stand-in: there is nothing to end.
+        Public Sub Quit()
+        End Sub
     End Class
 
     Public Class Workbooks

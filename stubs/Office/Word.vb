@@ -16,6 +16,10 @@ Namespace Global.Microsoft.Office.Interop.Word
         Public Property Visible As Boolean
         Public Property ScreenUpdating As Boolean
         Public ReadOnly Property Documents As New Documents()
+
+        ' No process stands behind this stand-in: there is nothing to end.
+        Public Sub Quit()
+        End Sub
     End Class
 
     Public Class Documents
