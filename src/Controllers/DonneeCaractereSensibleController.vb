@@ -87,13 +87,13 @@ Public Class DonneeCaractereSensibleController
                 raoul = context.DonneeCaractereSensible.FirstOrDefault(Function(x) x.Id = toto)
 
                 'Renommage éventuel
-                If raoul IsNot Nothing AndAlso (raoul.Libelle Is Nothing OrElse Not raoul.Libelle.ToLower().Equals(Libelle(i).ToLower())) Then
+                If raoul IsNot Nothing AndAlso (raoul.Libelle Is Nothing OrElse Not raoul.Libelle.Equals(Libelle(i))) Then
                     'Mise à jour du libellé
                     raoul.Libelle = Libelle(i)
                 End If
 
                 'Redéfinition éventuelle du tooltip
-                If raoul IsNot Nothing AndAlso (raoul.Tooltip Is Nothing OrElse Not raoul.Tooltip.ToLower().Equals(Tooltip(i).ToLower())) Then
+                If raoul IsNot Nothing AndAlso (raoul.Tooltip Is Nothing OrElse Not raoul.Tooltip.Equals(Tooltip(i))) Then
                     'Mise à jour du tooltip
                     raoul.Tooltip = Tooltip(i)
                 End If

@@ -66,10 +66,10 @@ Public Class DureeConservationDonneeController
             Dim i As Integer = 0
             For Each item In id
                 durée = ctx.DureeConservationDonnee.FirstOrDefault(Function(x) x.Id = item)
-                If durée IsNot Nothing AndAlso (durée.Libelle Is Nothing OrElse Not durée.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
+                If durée IsNot Nothing AndAlso (durée.Libelle Is Nothing OrElse Not durée.Libelle.Equals(Libelle(i))) Then
                     durée.Libelle = Libelle(i)
                 End If
-                If durée IsNot Nothing AndAlso (durée.Tooltip Is Nothing OrElse Not durée.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
+                If durée IsNot Nothing AndAlso (durée.Tooltip Is Nothing OrElse Not durée.Tooltip.Equals(Tooltip(i))) Then
                     durée.Tooltip = Tooltip(i)
                 End If
                 ctx.SaveChanges()

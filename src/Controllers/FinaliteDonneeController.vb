@@ -66,11 +66,11 @@ Public Class FinaliteDonneeController
 
             For Each fin In id
                 finalite = context.FinaliteDonnee.FirstOrDefault(Function(x) x.Id = fin)
-                If finalite IsNot Nothing AndAlso (finalite.Libelle Is Nothing OrElse Not finalite.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
+                If finalite IsNot Nothing AndAlso (finalite.Libelle Is Nothing OrElse Not finalite.Libelle.Equals(Libelle(i))) Then
                     finalite.Libelle = Libelle(i)
                 End If
 
-                If finalite IsNot Nothing AndAlso (finalite.Tooltip Is Nothing OrElse Not finalite.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
+                If finalite IsNot Nothing AndAlso (finalite.Tooltip Is Nothing OrElse Not finalite.Tooltip.Equals(Tooltip(i))) Then
                     finalite.Tooltip = Tooltip(i)
                 End If
                 'Sauvegarde la modification

@@ -78,10 +78,10 @@ Namespace Controllers
                 For Each gs As Long In id
                     grv = context.Gravite.FirstOrDefault(Function(x) x.Id = gs)
 
-                    If grv IsNot Nothing AndAlso (grv.Libelle Is Nothing OrElse Not grv.Libelle.ToLower.Equals(Libelle(compteur).ToLower)) Then
+                    If grv IsNot Nothing AndAlso (grv.Libelle Is Nothing OrElse Not grv.Libelle.Equals(Libelle(compteur))) Then
                         grv.Libelle = Libelle(compteur)
                     End If
-                    If grv IsNot Nothing AndAlso (grv.Tooltip Is Nothing OrElse Not grv.Tooltip.ToLower.Equals(Tooltip(compteur).ToLower)) Then
+                    If grv IsNot Nothing AndAlso (grv.Tooltip Is Nothing OrElse Not grv.Tooltip.Equals(Tooltip(compteur))) Then
                         grv.Tooltip = Tooltip(compteur)
                     End If
                     context.SaveChanges()

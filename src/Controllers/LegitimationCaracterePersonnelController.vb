@@ -73,10 +73,10 @@ Public Class LegitimationCaracterePersonnelController
             log.Info(Session("Usr").ToString & " : Mise à jours des bases de légitimation pour les données à caractère personnel.")
             For Each i As Long In id
                 base = context.LegitimationCaracterePersonnel.FirstOrDefault(Function(x) x.Id = i)
-                    If base IsNot Nothing AndAlso (base.Libelle Is Nothing OrElse Not base.Libelle.ToLower.Equals(Libelle(compteur).ToLower)) Then
+                    If base IsNot Nothing AndAlso (base.Libelle Is Nothing OrElse Not base.Libelle.Equals(Libelle(compteur))) Then
                         base.Libelle = Libelle(compteur)
                     End If
-                    If base IsNot Nothing AndAlso (base.Tooltip Is Nothing OrElse Not base.Tooltip.ToLower.Equals(Tooltip(compteur).ToLower)) Then
+                    If base IsNot Nothing AndAlso (base.Tooltip Is Nothing OrElse Not base.Tooltip.Equals(Tooltip(compteur))) Then
                         base.Tooltip = Tooltip(compteur)
                     End If
                     context.SaveChanges()

@@ -73,10 +73,10 @@ Public Class LegitimationCaractereSensibleController
             For Each x In id
 
                 temp = context.LegitimationCaractereSensible.FirstOrDefault(Function(p) p.Id = x)
-                If temp IsNot Nothing AndAlso (temp.Libelle Is Nothing OrElse temp.Libelle.ToLower.Equals(Libelle(i).ToLower) = False) Then
+                If temp IsNot Nothing AndAlso (temp.Libelle Is Nothing OrElse temp.Libelle.Equals(Libelle(i)) = False) Then
                     temp.Libelle = Libelle(i)
                 End If
-                If temp IsNot Nothing AndAlso (temp.Tooltip Is Nothing OrElse temp.Tooltip.ToLower.Equals(Tooltip(i).ToLower) = False) Then
+                If temp IsNot Nothing AndAlso (temp.Tooltip Is Nothing OrElse temp.Tooltip.Equals(Tooltip(i)) = False) Then
                     temp.Tooltip = Tooltip(i)
                 End If
                 context.SaveChanges()

@@ -68,10 +68,10 @@ Namespace Controllers
                 Dim i As Integer = 0
                 For Each _id In id
                     d = context.PersonneConcernee.FirstOrDefault(Function(x) x.Id = _id)
-                    If d IsNot Nothing AndAlso (d.Libelle Is Nothing OrElse Not d.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
+                    If d IsNot Nothing AndAlso (d.Libelle Is Nothing OrElse Not d.Libelle.Equals(Libelle(i))) Then
                         d.Libelle = Libelle(i)
                     End If
-                    If d IsNot Nothing AndAlso (d.Tooltip Is Nothing OrElse Not d.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
+                    If d IsNot Nothing AndAlso (d.Tooltip Is Nothing OrElse Not d.Tooltip.Equals(Tooltip(i))) Then
                         d.Tooltip = Tooltip(i)
                     End If
                     context.SaveChanges()

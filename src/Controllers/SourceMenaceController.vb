@@ -83,11 +83,11 @@ Namespace Controllers
                 For Each _id As Long In id
                     src = context.SourceMenace.FirstOrDefault(Function(x) x.Id = _id)
 
-                    If src IsNot Nothing AndAlso (src.Libelle Is Nothing OrElse Not src.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
+                    If src IsNot Nothing AndAlso (src.Libelle Is Nothing OrElse Not src.Libelle.Equals(Libelle(i))) Then
                         src.Libelle = Libelle(i)
                     End If
 
-                    If src IsNot Nothing AndAlso (src.Tooltip Is Nothing OrElse Not src.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
+                    If src IsNot Nothing AndAlso (src.Tooltip Is Nothing OrElse Not src.Tooltip.Equals(Tooltip(i))) Then
                         src.Tooltip = Tooltip(i)
                     End If
 
@@ -248,11 +248,11 @@ Namespace Controllers
 
                     src = context.SourceRisque.FirstOrDefault(Function(x) x.Id = _id)
 
-                    If src IsNot Nothing AndAlso (src.Libelle Is Nothing OrElse Not src.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
+                    If src IsNot Nothing AndAlso (src.Libelle Is Nothing OrElse Not src.Libelle.Equals(Libelle(i))) Then
                         src.Libelle = Libelle(i)
                     End If
 
-                    If src IsNot Nothing AndAlso (src.Tooltip Is Nothing OrElse Not src.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
+                    If src IsNot Nothing AndAlso (src.Tooltip Is Nothing OrElse Not src.Tooltip.Equals(Tooltip(i))) Then
                         src.Tooltip = Tooltip(i)
                     End If
 

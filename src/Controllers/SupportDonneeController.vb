@@ -61,10 +61,10 @@ Public Class SupportDonneeController
             Dim i As Integer = 0
             For Each item In id
                 modif = context.SupportDonnee.FirstOrDefault(Function(x) x.Id = item)
-                If modif IsNot Nothing AndAlso (modif.Libelle Is Nothing OrElse Not modif.Libelle.ToLower.Equals(Libelle(i).ToLower)) Then
+                If modif IsNot Nothing AndAlso (modif.Libelle Is Nothing OrElse Not modif.Libelle.Equals(Libelle(i))) Then
                     modif.Libelle = Libelle(i)
                 End If
-                If modif IsNot Nothing AndAlso (modif.Tooltip Is Nothing OrElse Not modif.Tooltip.ToLower.Equals(Tooltip(i).ToLower)) Then
+                If modif IsNot Nothing AndAlso (modif.Tooltip Is Nothing OrElse Not modif.Tooltip.Equals(Tooltip(i))) Then
                     modif.Tooltip = Tooltip(i)
                 End If
                 context.SaveChanges()

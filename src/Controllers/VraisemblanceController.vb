@@ -102,10 +102,10 @@ Public Class VraisemblanceController
             Dim cpt As Integer = 0
             For Each Cl As Long In id
                 v = context.Vraisemblance.FirstOrDefault(Function(x) x.Id = Cl)
-                If v IsNot Nothing AndAlso (v.Libelle Is Nothing OrElse Not v.Libelle.ToLower().Equals(Libelle(cpt).ToLower())) Then
+                If v IsNot Nothing AndAlso (v.Libelle Is Nothing OrElse Not v.Libelle.Equals(Libelle(cpt))) Then
                     v.Libelle = Libelle(cpt)
                 End If
-                If v IsNot Nothing AndAlso (v.Tooltip Is Nothing OrElse Not v.Tooltip.ToLower().Equals(Tooltip(cpt).ToLower())) Then
+                If v IsNot Nothing AndAlso (v.Tooltip Is Nothing OrElse Not v.Tooltip.Equals(Tooltip(cpt))) Then
                     v.Tooltip = Tooltip(cpt)
                 End If
                 context.SaveChanges()
