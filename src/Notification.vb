@@ -6,6 +6,7 @@ Imports System.Data.Entity
 
 Public Class Notification
     Inherits System.Web.Mvc.Controller
+    Public Shared ReadOnly log As log4net.ILog = log4net.LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
 
     Function sendMail(ByVal FromAgent As String, ByVal ToAgent As String, ByVal Traitement As String, Cas As String)
         Dim ret As Boolean = False
@@ -105,7 +106,7 @@ Public Class Notification
 
             ret = True
         Catch ex As Exception
-
+            log.Error("Erreur lors de l'envoi de la notification " & Cas & " à " & ToAgent, ex)
         End Try
         Return ret
     End Function

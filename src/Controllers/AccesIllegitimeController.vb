@@ -190,7 +190,7 @@ Public Class AccesIllegitimeController
 
         Catch ex As Exception
             Dim idTrt As Long = RouteData.Values("id")
-            log.Fatal("Erreur lors de la création d'un accès illégitime aux données. Traitement :" & idTrt)
+            log.Fatal("Erreur lors de la création d'un accès illégitime aux données. Traitement :" & idTrt, ex)
             ViewBag.MesureTraitement = context.MesureTraitement.Where(Function(x) x.IdTraitement = idTrt).OrderBy(Function(x) x.Titre).ToList
             ViewBag.SourceMenace = context.SourceMenace.OrderBy(Function(x) x.Libelle).ToList
             ViewBag.SourceRisque = context.SourceRisque.OrderBy(Function(x) x.Libelle).ToList

@@ -84,7 +84,7 @@ Public Class LegitimationCaracterePersonnelController
                 Next
                 Return RedirectToAction("Edit")
         Catch ex As Exception
-            log.Fatal("Erreur lors de la mise à jours des bases de légitimation des données à caractère personnel.")
+            log.Fatal("Erreur lors de la mise à jours des bases de légitimation des données à caractère personnel.", ex)
             Return View()
         End Try
     End Function

@@ -49,7 +49,7 @@ Public Class LegitimationCaractereSensibleController
             End If
             Return View()
         Catch ex As Exception
-            log.Fatal("Erreur lors de la création d'une nouvelle base de légitimation pour les données à caractère sensible.")
+            log.Fatal("Erreur lors de la création d'une nouvelle base de légitimation pour les données à caractère sensible.", ex)
             Return View()
         End Try
 

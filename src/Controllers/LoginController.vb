@@ -103,6 +103,7 @@ Public Class LoginController
             Return False
 
         Catch ex2 As Exception
+            log.Error("Erreur lors de la recherche dans l'annuaire pour l'utilisateur :" & username, ex2)
         End Try
 
         Return False

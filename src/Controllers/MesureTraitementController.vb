@@ -259,9 +259,9 @@ Public Class MesureTraitementController
 
             Return RedirectToAction("Create", "AccesIllegitime", New With {.id = idTraitement})
 
-        Catch
+        Catch ex As Exception
 
-            log.Info("Erreur lors de la Création des mesures contre les risques pour le traitement :")
+            log.Error("Erreur lors de la Création des mesures contre les risques pour le traitement :" & RouteData.Values("id"), ex)
 
             ViewBag.Mesure = context.Mesure.OrderByDescending(Function(x) x.Type).ThenBy(Function(x) x.Titre).ToList
             Return View()
@@ -281,7 +281,7 @@ Public Class MesureTraitementController
             context.SaveChanges()
 
         Catch ex As Exception
-
+            log.Fatal("Erreur lors de la suppression du document :" & id & " | Pour le traitement :" & idTrt, ex)
         End Try
 
         ViewBag.Mesure = context.Mesure.OrderByDescending(Function(x) x.Type).ThenBy(Function(x) x.Titre).ToList

@@ -223,7 +223,7 @@ Namespace Controllers
                 Return RedirectToAction("Create", "DisparitionDonnee", New With {.id = trt.Id})
 
             Catch ex As Exception
-                log.Fatal("Erreur lors de la création des mesures contre les risques de modification non désirées des données, pour le traitement :" & idTrt)
+                log.Fatal("Erreur lors de la création des mesures contre les risques de modification non désirées des données, pour le traitement :" & idTrt, ex)
 
                 ViewBag.MesureTraitement = (From x In context.MesureTraitement.Where(Function(x) x.IdTraitement = idTrt)).OrderBy(Function(x) x.Titre).ToList
                 ViewBag.SourceMenace = (From x In context.SourceMenace).OrderBy(Function(x) x.Libelle).ToList
@@ -391,7 +391,8 @@ Namespace Controllers
                     ViewBag.ListeFichier = context.Fichier.Where(Function(x) x.IdTraitement = idTrt).ToList
                     Return View()
                 End Try
-            Catch
+            Catch ex As Exception
+                log.Fatal("Erreur lors de l'édition des mesures contre les risques de modification non désirées des données.", ex)
                 Return View()
             End Try
         End Function
@@ -407,6 +408,7 @@ Namespace Controllers
                 context.Fichier.Remove(file)
                 context.SaveChanges()
             Catch ex As Exception
+                log.Fatal("Erreur lors de la suppression du document :" & id & " | Pour le traitement :" & idTrt, ex)
             End Try
             Return RedirectToAction("Edit", "ModificationNonDesiree", New With {.id = idTrt})
         End Function

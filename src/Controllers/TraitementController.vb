@@ -399,7 +399,7 @@ Public Class TraitementController
             context.Fichier.Remove(fich)
             context.SaveChanges()
         Catch ex As Exception
-
+            log.Fatal("Erreur lors de la suppression du document :" & id & " | Pour le traitement :" & idTrt, ex)
         End Try
 
         Return RedirectToAction("Edit", "Traitement", New With {.id = CType(idTrt, Long)})

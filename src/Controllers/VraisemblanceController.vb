@@ -75,7 +75,7 @@ Public Class VraisemblanceController
             log.Fatal(msg, ex2)
             Return View()
         Catch ex As Exception
-            log.Info("Erreur lors de l'ajout d'un nouveau type de vraisemblance de réalisation d'un risque :" & vrs.Libelle & Environment.NewLine & "Inner exception :" & Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), ex)
+            log.Fatal("Erreur lors de l'ajout d'un nouveau type de vraisemblance de réalisation d'un risque :" & vrs.Libelle & Environment.NewLine & "Inner exception :" & Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), ex)
             Return View()
         End Try
     End Function
