@@ -30,8 +30,8 @@ Public Class DonneeCaracterePersonnelController
                 If dcp IsNot Nothing Then
 
                     Dim verifExist As List(Of DonneeCaracterePersonnel) = context.DonneeCaracterePersonnel.ToList()
-                    For Each ytr As DonneeCaracterePersonnel In verifExist
-                        If ytr.Libelle.ToLower().Equals(dcp.Libelle.ToLower()) Then
+                    For Each donnee As DonneeCaracterePersonnel In verifExist
+                        If donnee.Libelle.ToLower().Equals(dcp.Libelle.ToLower()) Then
                             estPresent = True
                             Exit For
                         End If
@@ -82,23 +82,23 @@ Public Class DonneeCaracterePersonnelController
 
         Try
             log.Info($"{Session("Usr").ToString()} :Edition des données à caractère personnel.")
-            Dim raoul As DonneeCaracterePersonnel = Nothing
+            Dim donnee As DonneeCaracterePersonnel = Nothing
             Dim i As Integer = 0
 
             'Parcours des données à caractère personnel
-            For Each client As Long In id
-                raoul = context.DonneeCaracterePersonnel.FirstOrDefault(Function(x) x.Id = client)
+            For Each idDonnee As Long In id
+                donnee = context.DonneeCaracterePersonnel.FirstOrDefault(Function(x) x.Id = idDonnee)
 
                 'Renommage éventuel
-                If raoul IsNot Nothing AndAlso (raoul.Libelle Is Nothing OrElse Not raoul.Libelle.Equals(Libelle(i))) Then
+                If donnee IsNot Nothing AndAlso (donnee.Libelle Is Nothing OrElse Not donnee.Libelle.Equals(Libelle(i))) Then
                     'Mise à jour du libellé
-                    raoul.Libelle = Libelle(i)
+                    donnee.Libelle = Libelle(i)
                 End If
 
                 'Redéfinition éventuelle du tooltip
-                If raoul IsNot Nothing AndAlso (raoul.Tooltip Is Nothing OrElse Not raoul.Tooltip.Equals(Tooltip(i))) Then
+                If donnee IsNot Nothing AndAlso (donnee.Tooltip Is Nothing OrElse Not donnee.Tooltip.Equals(Tooltip(i))) Then
                     'Mise à jour du tooltip
-                    raoul.Tooltip = Tooltip(i)
+                    donnee.Tooltip = Tooltip(i)
                 End If
 
                 context.SaveChanges()
@@ -131,17 +131,17 @@ Public Class DonneeCaracterePersonnelController
             log.Info($"{Session("Usr").ToString()} :Suppression d'une donnée à caractère personnel :{dcp.Libelle}")
 
             Dim traitements = context.Traitement.ToList()
-            For Each toto In traitements
-                If toto.DonneeCaracterePersonnel.Contains(dcp) Then
-                    toto.DonneeCaracterePersonnel.Remove(dcp)
+            For Each trt In traitements
+                If trt.DonneeCaracterePersonnel.Contains(dcp) Then
+                    trt.DonneeCaracterePersonnel.Remove(dcp)
                     context.SaveChanges()
                 End If
             Next
 
-            Dim annuleEtRemplace As DonneeCaracterePersonnel = context.DonneeCaracterePersonnel.FirstOrDefault(Function(x) x.Id = dcp.Id)
+            Dim donnee As DonneeCaracterePersonnel = context.DonneeCaracterePersonnel.FirstOrDefault(Function(x) x.Id = dcp.Id)
 
-            If annuleEtRemplace IsNot Nothing Then
-                context.DonneeCaracterePersonnel.Remove(annuleEtRemplace)
+            If donnee IsNot Nothing Then
+                context.DonneeCaracterePersonnel.Remove(donnee)
                 context.SaveChanges()
             End If
 

@@ -28,8 +28,8 @@ Public Class DonneeCaractereSensibleController
                 If dcp IsNot Nothing Then
                     Dim verifExist As List(Of DonneeCaractereSensible) = context.DonneeCaractereSensible.ToList()
 
-                    For Each ytr As DonneeCaractereSensible In verifExist
-                        If ytr.Libelle.ToLower().Equals(dcp.Libelle.ToLower()) Then
+                    For Each donnee As DonneeCaractereSensible In verifExist
+                        If donnee.Libelle.ToLower().Equals(dcp.Libelle.ToLower()) Then
                             estPresent = True
                             Exit For
                         End If
@@ -79,23 +79,23 @@ Public Class DonneeCaractereSensibleController
 
         Try
             log.Info($"{Session("Usr").ToString()} :Mise à jours des données à caractère sensible.")
-            Dim raoul As DonneeCaractereSensible = Nothing
+            Dim donnee As DonneeCaractereSensible = Nothing
             Dim i As Integer = 0
 
             'Parcours des données à caractère sensible
-            For Each toto As Long In id
-                raoul = context.DonneeCaractereSensible.FirstOrDefault(Function(x) x.Id = toto)
+            For Each idDonnee As Long In id
+                donnee = context.DonneeCaractereSensible.FirstOrDefault(Function(x) x.Id = idDonnee)
 
                 'Renommage éventuel
-                If raoul IsNot Nothing AndAlso (raoul.Libelle Is Nothing OrElse Not raoul.Libelle.Equals(Libelle(i))) Then
+                If donnee IsNot Nothing AndAlso (donnee.Libelle Is Nothing OrElse Not donnee.Libelle.Equals(Libelle(i))) Then
                     'Mise à jour du libellé
-                    raoul.Libelle = Libelle(i)
+                    donnee.Libelle = Libelle(i)
                 End If
 
                 'Redéfinition éventuelle du tooltip
-                If raoul IsNot Nothing AndAlso (raoul.Tooltip Is Nothing OrElse Not raoul.Tooltip.Equals(Tooltip(i))) Then
+                If donnee IsNot Nothing AndAlso (donnee.Tooltip Is Nothing OrElse Not donnee.Tooltip.Equals(Tooltip(i))) Then
                     'Mise à jour du tooltip
-                    raoul.Tooltip = Tooltip(i)
+                    donnee.Tooltip = Tooltip(i)
                 End If
 
                 context.SaveChanges()
@@ -126,9 +126,9 @@ Public Class DonneeCaractereSensibleController
             log.Info($"{Session("Usr").ToString()} :Suppression d'une donnée à caractère sensible :{dcp.Libelle}")
 
             Dim traitements = context.Traitement.ToList()
-            For Each tual In traitements
-                If tual.DonneeCaractereSensible.Contains(dcp) Then
-                    tual.DonneeCaractereSensible.Remove(dcp)
+            For Each trt In traitements
+                If trt.DonneeCaractereSensible.Contains(dcp) Then
+                    trt.DonneeCaractereSensible.Remove(dcp)
                     context.SaveChanges()
                 End If
             Next

@@ -100,14 +100,14 @@ Public Class LegitimationCaractereSensibleController
     Function Delete(ByVal base As LegitimationCaractereSensible) As ActionResult
         Try
             log.Info(Session("Usr").ToString & " :Suppression d'une base de légitimation pour les données à caractère sensible :" & base.Libelle)
-            Dim organisemes As List(Of Traitement) = context.Traitement.ToList
-            For Each org In organisemes
-                If org.IdLegitimationSensible = base.Id Then
+            Dim traitements As List(Of Traitement) = context.Traitement.ToList
+            For Each trt In traitements
+                If trt.IdLegitimationSensible = base.Id Then
                     If context.LegitimationCaractereSensible.Count > 1 Then
                         If context.LegitimationCaractereSensible.OrderBy(Function(x) x.Libelle).ToList(0).Id = base.Id Then
-                            org.IdLegitimationSensible = context.LegitimationCaractereSensible.OrderBy(Function(x) x.Libelle).ToList(1).Id
+                            trt.IdLegitimationSensible = context.LegitimationCaractereSensible.OrderBy(Function(x) x.Libelle).ToList(1).Id
                         Else
-                            org.IdLegitimationSensible = context.LegitimationCaractereSensible.OrderBy(Function(x) x.Libelle).ToList(0).Id
+                            trt.IdLegitimationSensible = context.LegitimationCaractereSensible.OrderBy(Function(x) x.Libelle).ToList(0).Id
 
                         End If
                     End If

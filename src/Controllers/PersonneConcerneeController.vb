@@ -19,7 +19,7 @@ Namespace Controllers
         <HttpPost>
         Public Function Create(pers As PersonneConcernee) As ActionResult
             PersonneConcerneeController.log.Info(Session("Usr").ToString & " :Création d'un nouveau type de personne concernée par la conservation des données :" & pers.Libelle)
-            Dim OK As Boolean = False
+            Dim estPresent As Boolean = False
 
             Try
                 If ModelState.IsValid Then
@@ -27,11 +27,11 @@ Namespace Controllers
                         Dim col = context.PersonneConcernee.ToList
                         For Each p As PersonneConcernee In col
                             If p.Libelle.ToLower.Equals(pers.Libelle.ToLower) Then
-                                OK = True
+                                estPresent = True
                                 Exit For
                             End If
                         Next
-                        If Not OK Then
+                        If Not estPresent Then
                             context.PersonneConcernee.Add(pers)
                             context.SaveChanges()
                             Session("Ajout") = True

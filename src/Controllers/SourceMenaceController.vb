@@ -123,9 +123,9 @@ Namespace Controllers
 
                     If TypeOf (t) Is Traitement AndAlso t.ModificationNonDesiree IsNot Nothing AndAlso t.ModificationNonDesiree.SourceMenace IsNot Nothing Then
                         Dim lst As List(Of SourceMenace) = t.ModificationNonDesiree.SourceMenace.ToList()
-                        For Each fin As SourceMenace In lst
-                            If fin.Id = _id Then
-                                t.ModificationNonDesiree.SourceMenace.Remove(fin)
+                        For Each source As SourceMenace In lst
+                            If source.Id = _id Then
+                                t.ModificationNonDesiree.SourceMenace.Remove(source)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -134,9 +134,9 @@ Namespace Controllers
 
                     If TypeOf (t) Is Traitement AndAlso t.AccesIllegitime IsNot Nothing AndAlso t.AccesIllegitime.SourceMenace IsNot Nothing Then
                         Dim lst As List(Of SourceMenace) = t.AccesIllegitime.SourceMenace.ToList()
-                        For Each fin As SourceMenace In lst
-                            If fin.Id = _id Then
-                                t.AccesIllegitime.SourceMenace.Remove(fin)
+                        For Each source As SourceMenace In lst
+                            If source.Id = _id Then
+                                t.AccesIllegitime.SourceMenace.Remove(source)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -145,9 +145,9 @@ Namespace Controllers
 
                     If TypeOf (t) Is Traitement AndAlso t.DisparitionDonnee IsNot Nothing AndAlso t.DisparitionDonnee.SourceMenace IsNot Nothing Then
                         Dim lst As List(Of SourceMenace) = t.DisparitionDonnee.SourceMenace.ToList()
-                        For Each fin As SourceMenace In lst
-                            If fin.Id = _id Then
-                                t.DisparitionDonnee.SourceMenace.Remove(fin)
+                        For Each source As SourceMenace In lst
+                            If source.Id = _id Then
+                                t.DisparitionDonnee.SourceMenace.Remove(source)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -287,9 +287,9 @@ Namespace Controllers
 
                     If TypeOf (t) Is Traitement AndAlso t.ModificationNonDesiree IsNot Nothing AndAlso t.ModificationNonDesiree.SourceRisque IsNot Nothing Then
                         Dim lst As List(Of SourceRisque) = t.ModificationNonDesiree.SourceRisque.ToList()
-                        For Each fin As SourceRisque In lst
-                            If fin.Id = _id Then
-                                t.ModificationNonDesiree.SourceRisque.Remove(fin)
+                        For Each source As SourceRisque In lst
+                            If source.Id = _id Then
+                                t.ModificationNonDesiree.SourceRisque.Remove(source)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -298,9 +298,9 @@ Namespace Controllers
 
                     If TypeOf (t) Is Traitement AndAlso t.AccesIllegitime IsNot Nothing AndAlso t.AccesIllegitime.SourceRisque IsNot Nothing Then
                         Dim lst As List(Of SourceRisque) = t.AccesIllegitime.SourceRisque.ToList()
-                        For Each fin As SourceRisque In lst
-                            If fin.Id = _id Then
-                                t.AccesIllegitime.SourceRisque.Remove(fin)
+                        For Each source As SourceRisque In lst
+                            If source.Id = _id Then
+                                t.AccesIllegitime.SourceRisque.Remove(source)
                                 context.SaveChanges()
                                 Exit For
                             End If
@@ -309,9 +309,9 @@ Namespace Controllers
 
                     If TypeOf (t) Is Traitement AndAlso t.DisparitionDonnee IsNot Nothing AndAlso t.DisparitionDonnee.SourceRisque IsNot Nothing Then
                         Dim lst As List(Of SourceRisque) = t.DisparitionDonnee.SourceRisque.ToList()
-                        For Each fin As SourceRisque In lst
-                            If fin.Id = _id Then
-                                t.DisparitionDonnee.SourceRisque.Remove(fin)
+                        For Each source As SourceRisque In lst
+                            If source.Id = _id Then
+                                t.DisparitionDonnee.SourceRisque.Remove(source)
                                 context.SaveChanges()
                                 Exit For
                             End If

@@ -66,8 +66,8 @@ Namespace Controllers_Incident
             log.Info(Session("Usr").ToString & " :" & "Edition des causse d'incidents.")
             Try
                 For i = 0 To id.Count - 1
-                    Dim _i As Integer = id(i)
-                    elt = ctx.CauseIncident.FirstOrDefault(Function(x) x.Id = _i)
+                    Dim idCause As Integer = id(i)
+                    elt = ctx.CauseIncident.FirstOrDefault(Function(x) x.Id = idCause)
 
                     If Not String.IsNullOrEmpty(Libelle(i)) AndAlso elt IsNot Nothing Then
                         elt.Libelle = Libelle(i)

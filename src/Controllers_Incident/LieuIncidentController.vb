@@ -63,13 +63,13 @@ Public Class LieuIncidentController
 
     <HttpPost()>
     Function Edit(id As Long(), ByVal Libelle As String()) As ActionResult
-        Dim dummyLieu As Integer = 0
+        Dim idLieu As Integer = 0
         Dim lieuChoisi As LieuIncident = Nothing
         log.Info(Session("Usr").ToString & " :Edition des lieux d'incident.")
         Try
             For i = 0 To id.Count - 1
-                dummyLieu = CInt(id(i))
-                lieuChoisi = ctx.LieuIncident.FirstOrDefault(Function(x) x.Id = dummyLieu)
+                idLieu = CInt(id(i))
+                lieuChoisi = ctx.LieuIncident.FirstOrDefault(Function(x) x.Id = idLieu)
                 If String.IsNullOrEmpty(Libelle(i)) = False AndAlso lieuChoisi IsNot Nothing Then
                     lieuChoisi.Libelle = Libelle(i)
                     ctx.SaveChanges()

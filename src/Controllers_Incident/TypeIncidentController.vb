@@ -44,13 +44,13 @@ Public Class TypeIncidentController
 
     <HttpPost()>
     Function Edit(id As Long(), ByVal Libelle As String()) As ActionResult
-        Dim currentTypeItendifiant As Integer = 0
+        Dim currentTypeIdentifiant As Integer = 0
         Dim typeChoisi As TypeIncident = Nothing
         log.Info(Session("Usr").ToString & " :Edition des lieux d'incident.")
         Try
             For i = 0 To id.Count - 1
-                currentTypeItendifiant = CInt(id(i))
-                typeChoisi = ctx.TypeIncident.FirstOrDefault(Function(x) x.Id = currentTypeItendifiant)
+                currentTypeIdentifiant = CInt(id(i))
+                typeChoisi = ctx.TypeIncident.FirstOrDefault(Function(x) x.Id = currentTypeIdentifiant)
                 If String.IsNullOrEmpty(Libelle(i)) = False AndAlso typeChoisi IsNot Nothing Then
                     typeChoisi.Libelle = Libelle(i)
                     ctx.SaveChanges()
