@@ -353,91 +353,91 @@ Public Class MesureTraitementController
 
             Dim trt As Traitement = context.Traitement.FirstOrDefault(Function(x) x.Id = idTraitement)
 
-            Dim imsr As MesureTraitement
-            Dim mapiSelected As New List(Of MesureTraitement)
-            Dim mapiNotSelected As New List(Of MesureTraitement)
+            Dim oldMsr As MesureTraitement
+            Dim lstMsrSelected As New List(Of MesureTraitement)
+            Dim lstMsrNotSelected As New List(Of MesureTraitement)
             If oldId IsNot Nothing Then
 
                 For Each id As Long In oldId
-                    mapiSelected.Add(trt.MesureTraitement.FirstOrDefault(Function(x) x.Id = id))
+                    lstMsrSelected.Add(trt.MesureTraitement.FirstOrDefault(Function(x) x.Id = id))
                 Next
 
                 For Each m In trt.MesureTraitement
-                    If Not mapiSelected.Contains(m) Then
-                        mapiNotSelected.Add(m)
+                    If Not lstMsrSelected.Contains(m) Then
+                        lstMsrNotSelected.Add(m)
                     End If
                 Next
 
                 'suppresion des mesures de l'acces illegitime, modification ilicite et disparition des données
 
                 If trt.AccesIllegitime IsNot Nothing AndAlso trt.AccesIllegitime.MesureTraitement IsNot Nothing Then
-                    For Each mnp In mapiNotSelected
-                        If trt.AccesIllegitime.MesureTraitement.Contains(mnp) Then
-                            trt.AccesIllegitime.MesureTraitement.Remove(mnp)
+                    For Each msr In lstMsrNotSelected
+                        If trt.AccesIllegitime.MesureTraitement.Contains(msr) Then
+                            trt.AccesIllegitime.MesureTraitement.Remove(msr)
                             context.SaveChanges()
                         End If
                     Next
                 End If
                 If trt.ModificationNonDesiree IsNot Nothing AndAlso trt.ModificationNonDesiree.MesureTraitement IsNot Nothing Then
-                    For Each mnp In mapiNotSelected
-                        If trt.ModificationNonDesiree.MesureTraitement.Contains(mnp) Then
-                            trt.ModificationNonDesiree.MesureTraitement.Remove(mnp)
+                    For Each msr In lstMsrNotSelected
+                        If trt.ModificationNonDesiree.MesureTraitement.Contains(msr) Then
+                            trt.ModificationNonDesiree.MesureTraitement.Remove(msr)
                             context.SaveChanges()
                         End If
                     Next
                 End If
                 If trt.DisparitionDonnee IsNot Nothing AndAlso trt.DisparitionDonnee.MesureTraitement IsNot Nothing Then
-                    For Each mnp In mapiNotSelected
-                        If trt.DisparitionDonnee.MesureTraitement.Contains(mnp) Then
-                            trt.DisparitionDonnee.MesureTraitement.Remove(mnp)
+                    For Each msr In lstMsrNotSelected
+                        If trt.DisparitionDonnee.MesureTraitement.Contains(msr) Then
+                            trt.DisparitionDonnee.MesureTraitement.Remove(msr)
                             context.SaveChanges()
                         End If
                     Next
                 End If
-                For Each mnp In mapiNotSelected
-                    context.MesureTraitement.Remove(mnp)
+                For Each msr In lstMsrNotSelected
+                    context.MesureTraitement.Remove(msr)
                     context.SaveChanges()
-                    trt.MesureTraitement.Remove(mnp)
+                    trt.MesureTraitement.Remove(msr)
                     context.SaveChanges()
                 Next
             End If
 
             If oldId Is Nothing Then
 
-                Dim mapiNoP As List(Of MesureTraitement) = Nothing
+                Dim lstMsr As List(Of MesureTraitement) = Nothing
 
                 If trt.AccesIllegitime IsNot Nothing AndAlso trt.AccesIllegitime.MesureTraitement IsNot Nothing Then
-                    mapiNoP = trt.AccesIllegitime.MesureTraitement.ToList
-                    For Each mnp In mapiNoP
-                        If trt.AccesIllegitime.MesureTraitement.Contains(mnp) Then
-                            trt.AccesIllegitime.MesureTraitement.Remove(mnp)
+                    lstMsr = trt.AccesIllegitime.MesureTraitement.ToList
+                    For Each msr In lstMsr
+                        If trt.AccesIllegitime.MesureTraitement.Contains(msr) Then
+                            trt.AccesIllegitime.MesureTraitement.Remove(msr)
                             context.SaveChanges()
                         End If
                     Next
                 End If
                 If trt.ModificationNonDesiree IsNot Nothing AndAlso trt.ModificationNonDesiree.MesureTraitement IsNot Nothing Then
-                    mapiNoP = trt.ModificationNonDesiree.MesureTraitement.ToList
-                    For Each mnp In mapiNoP
-                        If trt.ModificationNonDesiree.MesureTraitement.Contains(mnp) Then
-                            trt.ModificationNonDesiree.MesureTraitement.Remove(mnp)
+                    lstMsr = trt.ModificationNonDesiree.MesureTraitement.ToList
+                    For Each msr In lstMsr
+                        If trt.ModificationNonDesiree.MesureTraitement.Contains(msr) Then
+                            trt.ModificationNonDesiree.MesureTraitement.Remove(msr)
                             context.SaveChanges()
                         End If
                     Next
                 End If
                 If trt.DisparitionDonnee IsNot Nothing AndAlso trt.DisparitionDonnee.MesureTraitement IsNot Nothing Then
-                    mapiNoP = trt.DisparitionDonnee.MesureTraitement.ToList
-                    For Each mnp In mapiNoP
-                        If trt.DisparitionDonnee.MesureTraitement.Contains(mnp) Then
-                            trt.DisparitionDonnee.MesureTraitement.Remove(mnp)
+                    lstMsr = trt.DisparitionDonnee.MesureTraitement.ToList
+                    For Each msr In lstMsr
+                        If trt.DisparitionDonnee.MesureTraitement.Contains(msr) Then
+                            trt.DisparitionDonnee.MesureTraitement.Remove(msr)
                             context.SaveChanges()
                         End If
                     Next
                 End If
-                mapiNoP = trt.MesureTraitement.ToList
-                For Each mnp In mapiNoP
-                    context.MesureTraitement.Remove(mnp)
+                lstMsr = trt.MesureTraitement.ToList
+                For Each msr In lstMsr
+                    context.MesureTraitement.Remove(msr)
                     context.SaveChanges()
-                    trt.MesureTraitement.Remove(mnp)
+                    trt.MesureTraitement.Remove(msr)
                     context.SaveChanges()
                 Next
             End If
@@ -454,17 +454,17 @@ Public Class MesureTraitementController
 
             If oldId IsNot Nothing Then
 
-                imsr = Nothing
+                oldMsr = Nothing
 
                 For i As Integer = 0 To oldId.Count - 1
 
                     Dim currentId As Long = oldId(i)
 
-                    imsr = context.MesureTraitement.FirstOrDefault(Function(x) x.Id = currentId)
+                    oldMsr = context.MesureTraitement.FirstOrDefault(Function(x) x.Id = currentId)
 
-                    imsr.Titre = oldTitreMsr(i)
-                    imsr.Explication = oldDescrMesure(i)
-                    imsr.Commentaire = oldCommMsr(i)
+                    oldMsr.Titre = oldTitreMsr(i)
+                    oldMsr.Explication = oldDescrMesure(i)
+                    oldMsr.Commentaire = oldCommMsr(i)
                     context.SaveChanges()
 
                 Next
