@@ -144,7 +144,6 @@ Public Class AccesIllegitimeController
                 If file Is Nothing = False AndAlso Fichier.EstAutorise(file.FileName) Then
                     Dim stringPath As String = ""
                     Dim filename As String = Path.GetFileName(file.FileName)
-                    Dim pathFichier = Path.Combine(Server.MapPath("~/Fichier"), filename)
                     If Not System.IO.Directory.Exists(Server.MapPath("~/Fichier/" & trt.Service.Libelle)) Then
                         Directory.CreateDirectory(Server.MapPath("~/Fichier/" & trt.Service.Libelle))
                     End If
@@ -203,9 +202,8 @@ Public Class AccesIllegitimeController
 
     ' GET: AccesIllegitime/Edit/id accès illégitime
     Function Edit(id As Integer) As ActionResult
-        'Récupérer le traitement où idAccesIll =id
-        Dim idAccesIll = id
-        log.Info(Session("Usr").ToString & " :Navigation vers la page édition d'un accès illégitime aux données. Traitement :" & idAccesIll)
+        'Récupérer le traitement où Id =id
+        log.Info(Session("Usr").ToString & " :Navigation vers la page édition d'un accès illégitime aux données. Traitement :" & id)
         Dim idTrt As Long = RouteData.Values("id")
         ViewBag.MesureTraitement = context.MesureTraitement.Where(Function(x) x.IdTraitement = idTrt).OrderBy(Function(x) x.Titre).ToList
         ViewBag.SourceMenace = context.SourceMenace.OrderBy(Function(x) x.Libelle).ToList
@@ -214,7 +212,7 @@ Public Class AccesIllegitimeController
         ViewBag.Gravite = context.Gravite.OrderBy(Function(x) x.Id).ToList
         ViewBag.ListeFichier = context.Fichier.Where(Function(x) x.IdTraitement = idTrt).ToList
 
-        Dim trt = context.Traitement.Where(Function(x) x.Id = idAccesIll).FirstOrDefault
+        Dim trt = context.Traitement.Where(Function(x) x.Id = id).FirstOrDefault
 
         Return View(trt.AccesIllegitime)
     End Function
@@ -318,7 +316,6 @@ Public Class AccesIllegitimeController
                     If file Is Nothing = False AndAlso Fichier.EstAutorise(file.FileName) Then
                         Dim stringPath As String = ""
                         Dim filename As String = Path.GetFileName(file.FileName)
-                        Dim pathFichier = Path.Combine(Server.MapPath("~/Fichier"), filename)
                         If Not System.IO.Directory.Exists(Server.MapPath("~/Fichier/" & trt.Service.Libelle)) Then
                             Directory.CreateDirectory(Server.MapPath("~/Fichier/" & trt.Service.Libelle))
                         End If

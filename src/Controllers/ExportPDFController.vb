@@ -33,7 +33,6 @@ Public Class ExportPDFController
 
         Dim _lstTrt As List(Of Traitement) = Nothing
         Dim currentUsr = CType(Session("Utilisateur"), Utilisateur)
-        Dim route = RouteData
 
         log.Info(Session("Usr").ToString() + " :")
 

@@ -39,8 +39,7 @@ Namespace Controllers
             If Not String.IsNullOrEmpty(retourModif) Then
                 trt.IsValid = False
                 trt.ToModify = True
-                Dim AgentEncodeur = Session("Utilisateur").LogonName.ToString()
-                email.sendMail(AgentEncodeur, context.Utilisateur.FirstOrDefault(Function(x) x.DisplayName = trt.AgentEncodeur).LogonName.ToString(), trt.Nom.ToString(), "Modification")
+                email.sendMail(Session("Utilisateur").LogonName.ToString(), context.Utilisateur.FirstOrDefault(Function(x) x.DisplayName = trt.AgentEncodeur).LogonName.ToString(), trt.Nom.ToString(), "Modification")
                 context.SaveChanges()
                 Return RedirectToAction("Index", "Traitement")
             End If
@@ -52,8 +51,7 @@ Namespace Controllers
                     Case 3
                         trt.ToControlDPD = False
                 End Select
-                Dim AgentEncodeur = Session("Utilisateur").LogonName.ToString()
-                email.sendMail(AgentEncodeur, context.Utilisateur.FirstOrDefault(Function(x) x.DisplayName = trt.AgentEncodeur).LogonName.ToString(), trt.Nom.ToString(), "Modification")
+                email.sendMail(Session("Utilisateur").LogonName.ToString(), context.Utilisateur.FirstOrDefault(Function(x) x.DisplayName = trt.AgentEncodeur).LogonName.ToString(), trt.Nom.ToString(), "Modification")
                 trt.ToModify = True
                 context.SaveChanges()
                 Return RedirectToAction("Index", "Traitement")
@@ -69,8 +67,7 @@ Namespace Controllers
                         trt.ToControlDPD = False
                         trt.IsValid = True
                 End Select
-                Dim AgentEncodeur = Session("Utilisateur").LogonName.ToString()
-                email.sendMail(AgentEncodeur, context.Utilisateur.FirstOrDefault(Function(x) x.DisplayName = trt.AgentEncodeur).LogonName.ToString(), trt.Nom.ToString(), "Validation")
+                email.sendMail(Session("Utilisateur").LogonName.ToString(), context.Utilisateur.FirstOrDefault(Function(x) x.DisplayName = trt.AgentEncodeur).LogonName.ToString(), trt.Nom.ToString(), "Validation")
                 context.SaveChanges()
                 Return RedirectToAction("Index", "Traitement")
             End If

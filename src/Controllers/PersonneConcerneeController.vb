@@ -12,13 +12,13 @@ Namespace Controllers
         Public Shared ReadOnly log As log4net.ILog = log4net.LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
 
         Function Create() As ActionResult
-            PersonneConcerneeController.log.Info(Session("Usr") & " :Navigation vers la page de création d'un nouveau type de personne concernée par la conservation des données.")
+            log.Info(Session("Usr") & " :Navigation vers la page de création d'un nouveau type de personne concernée par la conservation des données.")
             Return View()
         End Function
 
         <HttpPost>
         Public Function Create(pers As PersonneConcernee) As ActionResult
-            PersonneConcerneeController.log.Info(Session("Usr").ToString & " :Création d'un nouveau type de personne concernée par la conservation des données :" & pers.Libelle)
+            log.Info(Session("Usr").ToString & " :Création d'un nouveau type de personne concernée par la conservation des données :" & pers.Libelle)
             Dim estPresent As Boolean = False
 
             Try
@@ -37,32 +37,32 @@ Namespace Controllers
                             Session("Ajout") = True
                             Return RedirectToAction("Create")
                         Else
-                            PersonneConcerneeController.log.Warn("Ce type de personne concernée est déjà définie.")
+                            log.Warn("Ce type de personne concernée est déjà définie.")
                             ViewBag.IsPresent = "Ce type de personne concernée est déjà défini."
                         End If
                     End If
                 Else
-                    PersonneConcerneeController.log.Error("Le modèle n'est pas correct.")
+                    log.Error("Le modèle n'est pas correct.")
                     Return View(pers)
                 End If
 
                 Return View()
             Catch ex As Exception
-                PersonneConcerneeController.log.Fatal("Erreur lors de la création d'un nouveau type de personne concernée par la conservation des données :" & pers.Libelle & System.Environment.NewLine & "Inner exception :" & System.Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), ex)
+                log.Fatal("Erreur lors de la création d'un nouveau type de personne concernée par la conservation des données :" & pers.Libelle & System.Environment.NewLine & "Inner exception :" & System.Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), ex)
                 Return View()
             End Try
         End Function
 
 
         Function Edit() As ActionResult
-            PersonneConcerneeController.log.Info(Session("Usr").ToString & " :Navigation vers la page d'édition des types de personne concernée par la conservation des données.")
+            log.Info(Session("Usr").ToString & " :Navigation vers la page d'édition des types de personne concernée par la conservation des données.")
             Return View(context.PersonneConcernee.OrderBy(Function(x) x.Libelle).ToList)
         End Function
 
         <HttpPost>
         Public Function Edit(id() As Long, Libelle() As String, Tooltip() As String) As ActionResult
             Try
-                PersonneConcerneeController.log.Info(Session("Usr").ToString & " :Edition des types de personnes concernées par la conservation des données.")
+                log.Info(Session("Usr").ToString & " :Edition des types de personnes concernées par la conservation des données.")
                 Dim d As PersonneConcernee = Nothing
 
                 Dim i As Integer = 0
@@ -80,20 +80,20 @@ Namespace Controllers
 
                 Return RedirectToAction("Edit")
             Catch ex As Exception
-                PersonneConcerneeController.log.Fatal("Erreur lors de la mise à jours des types de personne concernées par la conservation des données." & System.Environment.NewLine & "Inner exception :" & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), ex)
+                log.Fatal("Erreur lors de la mise à jours des types de personne concernées par la conservation des données." & System.Environment.NewLine & "Inner exception :" & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), ex)
                 Return View()
             End Try
         End Function
 
         Function Delete() As ActionResult
-            PersonneConcerneeController.log.Info(Session("Usr").ToString & " :Navigation vers la page de suppression des type de personnes concernée par la conservation des données.")
+            log.Info(Session("Usr").ToString & " :Navigation vers la page de suppression des type de personnes concernée par la conservation des données.")
             Return View(context.PersonneConcernee.OrderBy(Function(x) x.Libelle).ToList)
         End Function
 
         <HttpPost>
         Public Function Delete(pers As PersonneConcernee) As ActionResult
             Try
-                PersonneConcerneeController.log.Info(Session("Usr").ToString & " :Suppression d'un type de personne concernée par la conservation des données :" & pers.Libelle)
+                log.Info(Session("Usr").ToString & " :Suppression d'un type de personne concernée par la conservation des données :" & pers.Libelle)
                 Dim col = context.Traitement.ToList
                 For Each t As Traitement In col
                     If t.IdPersonneConcerne = pers.Id Then
@@ -115,7 +115,7 @@ Namespace Controllers
                 Session("Supprime") = True
                 Return RedirectToAction("Delete", "PersonneConcernee")
             Catch ex As Exception
-                PersonneConcerneeController.log.Fatal("Erreur lors de la suppression d'un type de personne concernée par la conservation des données :" & pers.Libelle & System.Environment.NewLine & "Inner exception :" & System.Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), ex)
+                log.Fatal("Erreur lors de la suppression d'un type de personne concernée par la conservation des données :" & pers.Libelle & System.Environment.NewLine & "Inner exception :" & System.Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), ex)
                 Return View()
             End Try
         End Function

@@ -115,16 +115,15 @@ Namespace Controllers
         ' POST: SourceMenace/Delete
         <HttpPost()> _
         Function Delete(ByVal id As Integer, ByVal collection As FormCollection) As ActionResult
-            Dim _id As Integer = id
             Try
-                log.Info(Session("Usr").ToString + " :Suppression d'une source de menace, iD :" & _id)
+                log.Info(Session("Usr").ToString + " :Suppression d'une source de menace, iD :" & id)
 
                 For Each t As Traitement In context.Traitement.ToList()
 
-                    If TypeOf (t) Is Traitement AndAlso t.ModificationNonDesiree IsNot Nothing AndAlso t.ModificationNonDesiree.SourceMenace IsNot Nothing Then
+                    If t.ModificationNonDesiree IsNot Nothing AndAlso t.ModificationNonDesiree.SourceMenace IsNot Nothing Then
                         Dim lst As List(Of SourceMenace) = t.ModificationNonDesiree.SourceMenace.ToList()
                         For Each source As SourceMenace In lst
-                            If source.Id = _id Then
+                            If source.Id = id Then
                                 t.ModificationNonDesiree.SourceMenace.Remove(source)
                                 context.SaveChanges()
                                 Exit For
@@ -132,10 +131,10 @@ Namespace Controllers
                         Next
                     End If
 
-                    If TypeOf (t) Is Traitement AndAlso t.AccesIllegitime IsNot Nothing AndAlso t.AccesIllegitime.SourceMenace IsNot Nothing Then
+                    If t.AccesIllegitime IsNot Nothing AndAlso t.AccesIllegitime.SourceMenace IsNot Nothing Then
                         Dim lst As List(Of SourceMenace) = t.AccesIllegitime.SourceMenace.ToList()
                         For Each source As SourceMenace In lst
-                            If source.Id = _id Then
+                            If source.Id = id Then
                                 t.AccesIllegitime.SourceMenace.Remove(source)
                                 context.SaveChanges()
                                 Exit For
@@ -143,10 +142,10 @@ Namespace Controllers
                         Next
                     End If
 
-                    If TypeOf (t) Is Traitement AndAlso t.DisparitionDonnee IsNot Nothing AndAlso t.DisparitionDonnee.SourceMenace IsNot Nothing Then
+                    If t.DisparitionDonnee IsNot Nothing AndAlso t.DisparitionDonnee.SourceMenace IsNot Nothing Then
                         Dim lst As List(Of SourceMenace) = t.DisparitionDonnee.SourceMenace.ToList()
                         For Each source As SourceMenace In lst
-                            If source.Id = _id Then
+                            If source.Id = id Then
                                 t.DisparitionDonnee.SourceMenace.Remove(source)
                                 context.SaveChanges()
                                 Exit For
@@ -156,12 +155,12 @@ Namespace Controllers
 
                 Next
 
-                context.SourceMenace.Remove(context.SourceMenace.FirstOrDefault(Function(x) x.Id = _id))
+                context.SourceMenace.Remove(context.SourceMenace.FirstOrDefault(Function(x) x.Id = id))
                 context.SaveChanges()
                 Session("Supprime") = True
                 Return RedirectToAction("Delete", "SourceMenace")
             Catch ex As Exception
-                log.Error("Erreur lors de la suppression d'une source de menace, ID :" & _id & System.Environment.NewLine + "Inner exception :" + System.Environment.NewLine + If(ex.InnerException Is Nothing, "", ex.InnerException.ToString), ex)
+                log.Error("Erreur lors de la suppression d'une source de menace, ID :" & id & System.Environment.NewLine + "Inner exception :" + System.Environment.NewLine + If(ex.InnerException Is Nothing, "", ex.InnerException.ToString), ex)
                 Return View()
             End Try
         End Function
@@ -279,16 +278,15 @@ Namespace Controllers
         ' POST: SourceRisque/Delete
         <HttpPost()> _
         Function Delete(ByVal id As Integer, ByVal collection As FormCollection) As ActionResult
-            Dim _id As Integer = id
             Try
-                log.Info(Session("Usr").ToString + " :Supression d'une source de risque :" & _id)
+                log.Info(Session("Usr").ToString + " :Supression d'une source de risque :" & id)
 
                 For Each t As Traitement In context.Traitement.ToList()
 
-                    If TypeOf (t) Is Traitement AndAlso t.ModificationNonDesiree IsNot Nothing AndAlso t.ModificationNonDesiree.SourceRisque IsNot Nothing Then
+                    If t.ModificationNonDesiree IsNot Nothing AndAlso t.ModificationNonDesiree.SourceRisque IsNot Nothing Then
                         Dim lst As List(Of SourceRisque) = t.ModificationNonDesiree.SourceRisque.ToList()
                         For Each source As SourceRisque In lst
-                            If source.Id = _id Then
+                            If source.Id = id Then
                                 t.ModificationNonDesiree.SourceRisque.Remove(source)
                                 context.SaveChanges()
                                 Exit For
@@ -296,10 +294,10 @@ Namespace Controllers
                         Next
                     End If
 
-                    If TypeOf (t) Is Traitement AndAlso t.AccesIllegitime IsNot Nothing AndAlso t.AccesIllegitime.SourceRisque IsNot Nothing Then
+                    If t.AccesIllegitime IsNot Nothing AndAlso t.AccesIllegitime.SourceRisque IsNot Nothing Then
                         Dim lst As List(Of SourceRisque) = t.AccesIllegitime.SourceRisque.ToList()
                         For Each source As SourceRisque In lst
-                            If source.Id = _id Then
+                            If source.Id = id Then
                                 t.AccesIllegitime.SourceRisque.Remove(source)
                                 context.SaveChanges()
                                 Exit For
@@ -307,10 +305,10 @@ Namespace Controllers
                         Next
                     End If
 
-                    If TypeOf (t) Is Traitement AndAlso t.DisparitionDonnee IsNot Nothing AndAlso t.DisparitionDonnee.SourceRisque IsNot Nothing Then
+                    If t.DisparitionDonnee IsNot Nothing AndAlso t.DisparitionDonnee.SourceRisque IsNot Nothing Then
                         Dim lst As List(Of SourceRisque) = t.DisparitionDonnee.SourceRisque.ToList()
                         For Each source As SourceRisque In lst
-                            If source.Id = _id Then
+                            If source.Id = id Then
                                 t.DisparitionDonnee.SourceRisque.Remove(source)
                                 context.SaveChanges()
                                 Exit For
@@ -320,7 +318,7 @@ Namespace Controllers
 
                 Next
 
-                context.SourceRisque.Remove(context.SourceRisque.FirstOrDefault(Function(x) x.Id = _id))
+                context.SourceRisque.Remove(context.SourceRisque.FirstOrDefault(Function(x) x.Id = id))
                 context.SaveChanges()
                 Session("Supprime") = True
                 Return RedirectToAction("Delete", "SourceRisque")

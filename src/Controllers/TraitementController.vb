@@ -207,30 +207,30 @@ Public Class TraitementController
         Session("Trt") = trt
 
         If Not String.IsNullOrEmpty(Msrprevue) Then
-            Return RedirectToAction("Details", "MesureTraitement", New With {.id = CType(id, Long)})
+            Return RedirectToAction("Details", "MesureTraitement", New With {.id = id})
         End If
 
         If Not String.IsNullOrEmpty(AccIll) Then
-            Return RedirectToAction("Details", "AccesIllegitime", New With {.id = CType(id, Long)})
+            Return RedirectToAction("Details", "AccesIllegitime", New With {.id = id})
         End If
 
         If Not String.IsNullOrEmpty(ModNonDesi) Then
-            Return RedirectToAction("Details", "ModificationNonDesiree", New With {.id = CType(id, Long)})
+            Return RedirectToAction("Details", "ModificationNonDesiree", New With {.id = id})
         End If
 
         If Not String.IsNullOrEmpty(DispDonn) Then
-            Return RedirectToAction("Details", "DisparitionDonnee", New With {.id = CType(id, Long)})
+            Return RedirectToAction("Details", "DisparitionDonnee", New With {.id = id})
         End If
 
         If Not String.IsNullOrEmpty(PrcpFond) Then
-            Return RedirectToAction("Details", "Traitement", New With {.id = CType(id, Long)})
+            Return RedirectToAction("Details", "Traitement", New With {.id = id})
         End If
 
         If Not String.IsNullOrEmpty(Suivant) Then
-            Return RedirectToAction("Details", "MesureTraitement", New With {.id = CType(id, Long)})
+            Return RedirectToAction("Details", "MesureTraitement", New With {.id = id})
         End If
 
-        Return RedirectToAction("Details", "DisparitionDonnee", New With {.id = CType(id, Long)})
+        Return RedirectToAction("Details", "DisparitionDonnee", New With {.id = id})
     End Function
 
     ' GET: Traitement/Create
@@ -275,7 +275,6 @@ Public Class TraitementController
             End If
 
             Dim util = DirectCast(Session("Utilisateur"), Utilisateur)
-            Dim DonneePer As List(Of DonneeCaracterePersonnel) = context.DonneeCaracterePersonnel.ToList
             If Not DonneePers Is Nothing Then
                 For Each itm As Long In DonneePers
                     Trt.DonneeCaracterePersonnel.Add(context.DonneeCaracterePersonnel.Where(Function(x) x.Id = itm).FirstOrDefault)
@@ -333,7 +332,7 @@ Public Class TraitementController
                         Session("uploadSuccess") = "Fichier uploadé avec succès"
                     End If
                 End If
-                Return RedirectToAction("Edit", "Traitement", New With {.id = CType(Trt.Id, Long)})
+                Return RedirectToAction("Edit", "Traitement", New With {.id = Trt.Id})
 
             End If
             If Not String.IsNullOrEmpty(Sauvegarder) Then
@@ -350,7 +349,7 @@ Public Class TraitementController
                 Return View(Trt)
             End If
 
-            Return RedirectToAction("Create", "MesureTraitement", New With {.id = CType(Trt.Id, Long)})
+            Return RedirectToAction("Create", "MesureTraitement", New With {.id = Trt.Id})
         Catch dbEx As DbEntityValidationException
             Dim errorMessage = String.Empty
 
@@ -402,7 +401,7 @@ Public Class TraitementController
             log.Fatal("Erreur lors de la suppression du document :" & id & " | Pour le traitement :" & idTrt, ex)
         End Try
 
-        Return RedirectToAction("Edit", "Traitement", New With {.id = CType(idTrt, Long)})
+        Return RedirectToAction("Edit", "Traitement", New With {.id = idTrt})
     End Function
 
     Function OpenPDF(file As String) As ActionResult
@@ -432,7 +431,6 @@ Public Class TraitementController
             End If
 
             Dim util = DirectCast(Session("Utilisateur"), Utilisateur)
-            Dim DonneePer As List(Of DonneeCaracterePersonnel) = context.DonneeCaracterePersonnel.ToList
             If Not DonneePers Is Nothing Then
                 Trt.DonneeCaracterePersonnel.Clear()
                 context.SaveChanges()
@@ -505,7 +503,7 @@ Public Class TraitementController
                         Session("uploadSuccess") = "Fichier uploadé avec succès"
                     End If
                 End If
-                Return RedirectToAction("Edit", "Traitement", New With {.id = CType(Trt.Id, Long)})
+                Return RedirectToAction("Edit", "Traitement", New With {.id = Trt.Id})
             End If
             If Not String.IsNullOrEmpty(Sauvegarder) Then
                 ViewBag.donneePers = context.DonneeCaracterePersonnel.OrderBy(Function(x) x.Libelle).ToList
@@ -521,18 +519,18 @@ Public Class TraitementController
                 Return View(Trt)
             End If
             If Not String.IsNullOrEmpty(AccIll) Then
-                Return RedirectToAction("Edit", "AccesIllegitime", New With {.id = CType(Trt.Id, Long)})
+                Return RedirectToAction("Edit", "AccesIllegitime", New With {.id = Trt.Id})
             End If
 
             If Not String.IsNullOrEmpty(ModNonDesi) Then
-                Return RedirectToAction("Edit", "ModificationNonDesiree", New With {.id = CType(Trt.Id, Long)})
+                Return RedirectToAction("Edit", "ModificationNonDesiree", New With {.id = Trt.Id})
             End If
 
             If Not String.IsNullOrEmpty(DispDonn) Then
-                Return RedirectToAction("Edit", "DisparitionDonnee", New With {.id = CType(Trt.Id, Long)})
+                Return RedirectToAction("Edit", "DisparitionDonnee", New With {.id = Trt.Id})
             End If
 
-            Return RedirectToAction("Edit", "MesureTraitement", New With {.id = CType(Trt.Id, Long)})
+            Return RedirectToAction("Edit", "MesureTraitement", New With {.id = Trt.Id})
         Catch dbEx As DbEntityValidationException
             Dim errorMessage = String.Empty
 

@@ -63,16 +63,15 @@ Public Class VraisemblanceController
             Return View()
 
         Catch dbErr As DbEntityValidationException
-            Dim ex2 As DbEntityValidationException = CType(dbErr, DbEntityValidationException)
             Dim msg As String = String.Empty
-            For Each validationResult In ex2.EntityValidationErrors
+            For Each validationResult In dbErr.EntityValidationErrors
                 msg = msg & "Entity of type  " & validationResult.Entry.Entity.[GetType]().Name & "  in state  " & validationResult.Entry.State & " has the following validation errors:"
                 For Each [error] In validationResult.ValidationErrors
                     msg = msg & "- Property:  " & [error].PropertyName & ", Error:  " & [error].ErrorMessage & " "
                 Next
             Next
 
-            log.Fatal(msg, ex2)
+            log.Fatal(msg, dbErr)
             Return View()
         Catch ex As Exception
             log.Fatal("Erreur lors de l'ajout d'un nouveau type de vraisemblance de réalisation d'un risque :" & vrs.Libelle & Environment.NewLine & "Inner exception :" & Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), ex)
@@ -114,16 +113,15 @@ Public Class VraisemblanceController
 
             Return RedirectToAction("Edit")
         Catch dbErr As DbEntityValidationException
-            Dim ex2 As DbEntityValidationException = CType(dbErr, DbEntityValidationException)
             Dim msg As String = String.Empty
-            For Each validationResult In ex2.EntityValidationErrors
+            For Each validationResult In dbErr.EntityValidationErrors
                 msg = msg & "Entity of type  " & validationResult.Entry.Entity.[GetType]().Name & "  in state  " & validationResult.Entry.State & " has the following validation errors:"
                 For Each [error] In validationResult.ValidationErrors
                     msg = msg & "- Property:  " & [error].PropertyName & ", Error:  " & [error].ErrorMessage & " "
                 Next
             Next
 
-            log.Fatal(msg, ex2)
+            log.Fatal(msg, dbErr)
             Return View()
         Catch ex As Exception
             log.Fatal("Erreur lors de la mise à jours des types de vraisemblance de réalisation d'un risque." & Environment.NewLine & "Inner exception :" & Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), ex)
@@ -188,16 +186,15 @@ Public Class VraisemblanceController
             Session("Supprime") = True
             Return RedirectToAction("Delete", "Vraisemblance")
         Catch dbErr As DbEntityValidationException
-            Dim ex2 As DbEntityValidationException = CType(dbErr, DbEntityValidationException)
             Dim msg As String = String.Empty
-            For Each validationResult In ex2.EntityValidationErrors
+            For Each validationResult In dbErr.EntityValidationErrors
                 msg = msg & "Entity of type  " & validationResult.Entry.Entity.[GetType]().Name & "  in state  " & validationResult.Entry.State & " has the following validation errors:"
                 For Each [error] In validationResult.ValidationErrors
                     msg = msg & "- Property:  " & [error].PropertyName & ", Error:  " & [error].ErrorMessage & " "
                 Next
             Next
 
-            log.Fatal(msg, ex2)
+            log.Fatal(msg, dbErr)
             Return View()
         Catch ex As Exception
             log.Fatal("Erreur lors de la suppression d'un type de vraisemblance de réalisation d'un risque." & Environment.NewLine & "Inner exception :" & Environment.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), ex)

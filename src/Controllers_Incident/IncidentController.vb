@@ -149,9 +149,6 @@ Public Class IncidentController
                 ctxIncident.Incident.Add(incid)
                 ctxIncident.SaveChanges()
 
-                Dim logonname = Session("Utilisateur").LogonName.ToString
-                Dim logonnameDPO = ctxRegistreTraitement.Utilisateur.FirstOrDefault(Function(x) x.IdRole = 3).LogonName.ToString
-
                 mail.sendMail(Session("Utilisateur").LogonName.ToString, ctxRegistreTraitement.Utilisateur.FirstOrDefault(Function(x) x.IdRole = 3).LogonName.ToString, incid.Nom, "Incident")
 
                 Return RedirectToAction("Index", "Traitement")
