@@ -1,4 +1,3 @@
-#Disable Warning CS1573 ' Aucune balise de paramètre pour le paramètre'
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Linq

@@ -1,5 +1,4 @@
 Imports System.Web.Mvc
-Imports RGPD_MVC.RGPD_MVC.Models
 
 Namespace Controllers_Incident
     Public Class CauseIncidentController
