@@ -36,18 +36,18 @@ Public Class LieuIncidentController
 
             Return RedirectToAction("Index", "Traitement")
         Catch ex As Data.Entity.Validation.DbEntityValidationException
-            Dim exceptionMessage2 As String = String.Empty
+            Dim exceptionMessage As String = String.Empty
             For Each eve In ex.EntityValidationErrors
-                exceptionMessage2 += "Entity of type  " & eve.Entry.Entity.GetType().Name & "  in state  " & eve.Entry.State & " has the following validation errors:"
+                exceptionMessage += "Entity of type  " & eve.Entry.Entity.GetType().Name & "  in state  " & eve.Entry.State & " has the following validation errors:"
                 For Each ve In eve.ValidationErrors
 
-                    exceptionMessage2 += "- Property:  " & ve.PropertyName & ", Error:  " & ve.ErrorMessage & " "
+                    exceptionMessage += "- Property:  " & ve.PropertyName & ", Error:  " & ve.ErrorMessage & " "
                 Next
 
             Next
 
 
-            log.Fatal(exceptionMessage2, ex)
+            log.Fatal(exceptionMessage, ex)
             Return View()
         Catch ex As Exception
             log.Fatal("Erreur lors de la création d'un nouveau lieu d'incident :" & lieu.Libelle & Environment.NewLine & "Inner exception :" & Environment.NewLine & ex.InnerException?.ToString, ex)
@@ -77,18 +77,18 @@ Public Class LieuIncidentController
             Next
             Return RedirectToAction("Edit")
         Catch ex As Data.Entity.Validation.DbEntityValidationException
-            Dim exceptionMessage2 As String = String.Empty
+            Dim exceptionMessage As String = String.Empty
             For Each eve In ex.EntityValidationErrors
-                exceptionMessage2 += "Entity of type  " & eve.Entry.Entity.GetType().Name & "  in state  " & eve.Entry.State & " has the following validation errors:"
+                exceptionMessage += "Entity of type  " & eve.Entry.Entity.GetType().Name & "  in state  " & eve.Entry.State & " has the following validation errors:"
                 For Each ve In eve.ValidationErrors
 
-                    exceptionMessage2 += "- Property:  " & ve.PropertyName & ", Error:  " & ve.ErrorMessage & " "
+                    exceptionMessage += "- Property:  " & ve.PropertyName & ", Error:  " & ve.ErrorMessage & " "
                 Next
 
             Next
 
 
-            log.Fatal(exceptionMessage2, ex)
+            log.Fatal(exceptionMessage, ex)
             Return View()
         Catch ex As Exception
             log.Fatal("Erreur lors de l'édition des lieux d'incident." & Environment.NewLine & "Inner exception :" & ex.InnerException?.ToString, ex)
@@ -122,18 +122,18 @@ Public Class LieuIncidentController
             Session("Supprime") = True
             Return RedirectToAction("Delete", "LieuIncident")
         Catch ex As Data.Entity.Validation.DbEntityValidationException
-            Dim exceptionMessage2 As String = String.Empty
+            Dim exceptionMessage As String = String.Empty
             For Each eve In ex.EntityValidationErrors
-                exceptionMessage2 += "Entity of type  " & eve.Entry.Entity.GetType().Name & "  in state  " & eve.Entry.State & " has the following validation errors:"
+                exceptionMessage += "Entity of type  " & eve.Entry.Entity.GetType().Name & "  in state  " & eve.Entry.State & " has the following validation errors:"
                 For Each ve In eve.ValidationErrors
 
-                    exceptionMessage2 += "- Property:  " & ve.PropertyName & ", Error:  " & ve.ErrorMessage & " "
+                    exceptionMessage += "- Property:  " & ve.PropertyName & ", Error:  " & ve.ErrorMessage & " "
                 Next
 
             Next
 
 
-            log.Fatal(exceptionMessage2, ex)
+            log.Fatal(exceptionMessage, ex)
             Return View()
         Catch ex As Exception
             log.Fatal("Erreur lors de la suppression d'un lieu d'incident :" & lieu.Libelle & Environment.NewLine & "Inner exception :" & ex.InnerException?.ToString, ex)
