@@ -23,7 +23,7 @@ Public Class TraitementTests
     <Fact>
     Public Sub IndexListsByRoleFiltersAndShowsIncidents()
         Dim jean = LogIn("jean.dupont", "agent1")
-        Dim nomInf = Unique("T3-"), nomRh = Unique("T3-")
+        Dim nomInf = Unique("Trt-"), nomRh = Unique("Trt-")
         Dim id = Creer(jean, nomInf)
         Creer(LogIn("paul.durand", "agent2"), nomRh)
         Dim incident = Sql("INSERT INTO rgpd_incident.Incident (Nom, DateCreation, DateConstat, IsInfoPersConcerne, IsInfoAutorite, IdLieuIncident, IdCauseIncident, IdAgent, IdService) " &
@@ -49,7 +49,7 @@ Public Class TraitementTests
     <Fact>
     Public Sub DesactiveAndActiveMoveARowBetweenTheLists()
         Dim jean = LogIn("jean.dupont", "agent1")
-        Dim nom = Unique("T3-")
+        Dim nom = Unique("Trt-")
         Dim id = Creer(jean, nom)
         GetPage(jean, "/Traitement/Desactive/" & id)
         Assert.DoesNotContain(nom, Text(GetPage(jean, "/Traitement/Index")))
@@ -65,7 +65,7 @@ Public Class TraitementTests
     Public Sub CreateSavesTheRowWithItsLinksAndGoesToTheMeasures()
         Dim jean = LogIn("jean.dupont", "agent1")
         Assert.Matches("name=""Nom""[^>]*value=""Inf-\d+/""", Text(GetPage(jean, "/Traitement/Create")))
-        Dim id = Creer(jean, Unique("T3-"))
+        Dim id = Creer(jean, Unique("Trt-"))
         Assert.Equal("1	Jean Dupont	Marie Martin	2	2	2	3	1	1	1	1",
                      Sql("SELECT IdService, AgentEncodeur, AgentContact, IdPersonneConcerne, IdDureeConservationDonnee, IdLegitimationPersonnel, IdLegitimationSensible, IdFinaliteDonnee, DonneeAJour, IsActif, ToModify FROM rgpd_registre.Traitement WHERE Id = " & id))
         Assert.Equal("1,3	2	1", Sql("SELECT (SELECT GROUP_CONCAT(DonneeCaracterePersonnel_Id ORDER BY 1) FROM rgpd_registre.DonneeCaracterePersonnelTraitements WHERE Traitement_Id = " & id & "), " &
@@ -76,13 +76,13 @@ Public Class TraitementTests
     <Fact>
     Public Sub EditSavesTheRowAndKeepsOnlyPdfFiles()
         Dim jean = LogIn("jean.dupont", "agent1")
-        Dim id = Creer(jean, Unique("T3-"))
+        Dim id = Creer(jean, Unique("Trt-"))
         Assert.Contains("Traitement enregistré", Text(Editer(jean, id, "Sauvegarder")))
         Assert.Equal("Modifié " & id & "	1	3	1	1	2	0", Sql("SELECT Nom, IdPersonneConcerne, IdDureeConservationDonnee, IdLegitimationPersonnel, IdLegitimationSensible, IdFinaliteDonnee, DonneeAJour FROM rgpd_registre.Traitement WHERE Id = " & id))
         Assert.Equal("4", Sql("SELECT GROUP_CONCAT(DonneeCaracterePersonnel_Id) FROM rgpd_registre.DonneeCaracterePersonnelTraitements WHERE Traitement_Id = " & id))
         Assert.Equal("/AccesIllegitime/Edit/" & id, Editer(jean, id, "AccIll").Headers.Location?.OriginalString)
 
-        Dim nomPdf = Unique("T3-") & ".pdf"
+        Dim nomPdf = Unique("Trt-") & ".pdf"
         Dim disque = Path.Combine(Environment.GetEnvironmentVariable("RGPD_APP"), "Fichier", "Informatique", nomPdf)
         Assert.Equal("/Traitement/Edit/" & id, Editer(jean, id, "uploadFile", file:=(nomPdf, MakePdf("annexe"))).Headers.Location?.OriginalString)
         Dim fichier = Sql("SELECT Id, Path FROM rgpd_registre.Fichier WHERE IdTraitement = " & id).Split(vbTab)
@@ -93,7 +93,7 @@ Public Class TraitementTests
         Assert.Contains("/Traitement/OpenPDF?file=" & Uri.EscapeDataString(fichier(1)), page)
         Dim ouvrir = GetPage(jean, "/Traitement/OpenPDF?file=" & Uri.EscapeDataString(fichier(1)))
         Assert.StartsWith("%PDF", Text(GetPage(jean, ouvrir.Headers.Location.OriginalString)))
-        Editer(jean, id, "uploadFile", file:=(Unique("T3-") & ".txt", New Byte() {65, 66}))
+        Editer(jean, id, "uploadFile", file:=(Unique("Trt-") & ".txt", New Byte() {65, 66}))
         Assert.Equal("1", Sql("SELECT COUNT(*) FROM rgpd_registre.Fichier WHERE IdTraitement = " & id))
         GetPage(jean, "/Traitement/DeleteDoc?id=" & fichier(0) & "&idTrt=" & id)
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM rgpd_registre.Fichier WHERE IdTraitement = " & id))
@@ -112,7 +112,7 @@ Public Class TraitementTests
     <Fact>
     Public Sub DetailsValidationWorkflowByRole()
         Dim jean = LogIn("jean.dupont", "agent1")
-        Dim id = Creer(jean, Unique("T3-"))
+        Dim id = Creer(jean, Unique("Trt-"))
         Dim flags = "SELECT ToModify, ToControlContact, ToControlDPD, IsValid FROM rgpd_registre.Traitement WHERE Id = " & id
         Dim agent = Text(GetPage(jean, "/Traitement/Details/" & id))
         Assert.Contains("Claire Petit", agent)
