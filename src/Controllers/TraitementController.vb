@@ -53,10 +53,10 @@ Public Class TraitementController
 
         'on recupere tout les service dans viewbag pour les utiliser dans la vue
         Dim listServ As List(Of Service) = context.Service.ToList 'recuperer tout les service
-        Dim serva As New Service With {
+        Dim toutVoir As New Service With {
             .Id = -1,
             .Libelle = "Tout voir"}
-        listServ.Insert("0", serva)
+        listServ.Insert(0, toutVoir)
         ViewBag.Service = listServ
 
         ' return the filtered list
@@ -71,11 +71,11 @@ Public Class TraitementController
         Try
             Dim util = DirectCast(Session("Utilisateur"), Utilisateur)
             Dim listServ As List(Of Service) = context.Service.ToList 'recuperer tout les service
-            Dim serva As New Service With {
+            Dim toutVoir As New Service With {
             .Id = -1,
             .Libelle = "Tout voir"
         }
-            listServ.Insert("0", serva)
+            listServ.Insert(0, toutVoir)
             ViewBag.Service = listServ
 
             Dim role As String = util.Role.Libelle.ToLower
